@@ -1,0 +1,11 @@
+using System;
+
+namespace obraNex {
+    public class QueueChangedEventArgs : EventArgs {
+        public string sStatus { get; set; }
+
+        public QueueChangedEventArgs() : base() {
+            
+        }
+    }
+}
