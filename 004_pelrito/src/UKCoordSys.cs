@@ -240,7 +240,7 @@ namespace pelrito
             fi = (Nc - NGN) / (NGSM * NGSF) + NGLAT;
             p = calcM(n, fi);
 
-            while ((Nc - NGN - p) >= 0.001)
+            while (Math.Abs(Nc - NGN - p) >= 0.001)
             {
                 fi = ((Nc - NGN) - p) / (NGSM * NGSF) + fi;
                 p = calcM(n, fi);
@@ -338,7 +338,7 @@ namespace pelrito
             b = ((CalcN - NGN) / (NGSM * NGSF) + NGLAT);
             f = calcM(c, b);
 
-            while ((CalcN - NGN - f) >= 0.001)
+            while (Math.Abs(CalcN - NGN - f) >= 0.001)
             {
                 b = (((CalcN - NGN) - f) / (NGSM * NGSF)) + b;
                 f = calcM(c, b);

@@ -90,6 +90,6 @@ Public Class Form1
         Else
             StartNewApp(getAppPath() + "\" + "k-mobile.exe")
         End If
-        Me.Close()
+        AddHandler Me.Shown, Sub() Me.Close()
     End Sub
 End Class

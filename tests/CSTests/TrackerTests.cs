@@ -1,0 +1,82 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Text;
+using System.Threading;
+using obraNex;
+using Xunit;
+
+public class TrackerTests
+{
+    // A one-shot HTTP listener on 127.0.0.1 that answers each request with the given body.
+    static HttpListener Listen(Func<string, string> answer, out string server)
+    {
+        var port = new Random().Next(20000, 40000);
+        var l = new HttpListener();
+        server = "http://127.0.0.1:" + port + "/";
+        l.Prefixes.Add(server);
+        l.Start();
+        new Thread(() =>
+        {
+            try
+            {
+                while (true)
+                {
+                    var ctx = l.GetContext();
+                    var body = Encoding.UTF8.GetBytes(answer(ctx.Request.Url.PathAndQuery));
+                    ctx.Response.OutputStream.Write(body, 0, body.Length);
+                    ctx.Response.Close();
+                }
+            }
+            catch { }
+        }) { IsBackground = true }.Start();
+        return l;
+    }
+
+    static string Await(Tracker t, Action start)
+    {
+        string status = null;
+        var done = new ManualResetEvent(false);
+        t.QueueChanged += (s, e) => { status = ((QueueChangedEventArgs)e).sStatus; done.Set(); };
+        start();
+        Assert.True(done.WaitOne(10000));
+        return status;
+    }
+
+    [Fact]
+    public void PostURLRaisesQueueChangedWithTheServersMsgId()
+    {
+        string asked = null;
+        using (var l = Listen(q => { asked = q; return "{\"status\":\"OK\",\"MSGID\":\"42\"}"; }, out string server))
+        {
+            var t = new Tracker();
+            t.SetServer(server);
+            Assert.Equal("ACK:42", Await(t, () => t.PostURL("Tracker/kmobileAlert?msgId=42")));
+            Assert.Equal("/Tracker/kmobileAlert?msgId=42", asked);
+        }
+    }
+
+    [Fact]
+    public void PostURLPassesOnAnAnswerThatIsNotOK()
+    {
+        using (var l = Listen(q => "No Msgs", out string server))
+        {
+            var t = new Tracker();
+            t.SetServer(server);
+            Assert.Equal("ACK:No Msgs", Await(t, () => t.PostURL("Tracker/kmobileCheckForMsgs")));
+        }
+    }
+
+    [Fact]
+    public void GetURLResponceWritesTheAnswerToTheFile()
+    {
+        string file = Path.GetTempFileName();
+        using (var l = Listen(q => "+++hello", out string server))
+        {
+            var t = new Tracker();
+            t.SetServer(server);
+            Assert.Equal("DOWNLOADACK", Await(t, () => t.GetURLResponce("Tracker/kmobileCheckForMsgs", file)));
+            Assert.Equal("+++hello", File.ReadAllText(file));
+        }
+    }
+}
