@@ -174,7 +174,7 @@ Public Class frmSendAlert
 
         sMsg = ""
         If _iMode = 1 Then
-            sMsg = "K-mobile user " + pelritoUtils.GetConfigSetting("USERNAME") + " requested help at" + pelritoUtils.StandardDate(Now, True)
+            sMsg = "K-mobile user " + pelritoUtils.GetConfigSetting("USERNAME") + " requested help at " + pelritoUtils.StandardDate(Now, True)
         End If
 
         If _iMode = 2 Then
@@ -224,7 +224,7 @@ Public Class frmSendAlert
 
         ' During a fall alert the sound repeats on every tick until something has been sent.
         If _iMode = 2 And _bEmailSent = False And _bSMSSent = False Then
-            PlaySoundFile("Fallen.wav")
+            pelritoUtils.PlaySoundFile("Fallen.wav")
         End If
 
     End Sub

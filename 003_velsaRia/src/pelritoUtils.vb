@@ -580,6 +580,7 @@ Public Class pelritoUtils
 
     Public Shared Function StartNewApp(ByVal strEXE As String, ByVal strArg As String, Optional ByVal bCheckexists As Boolean = True, Optional ByVal bWait As Boolean = False, Optional ByVal bMinimized As Boolean = False) As Boolean
         If bCheckexists AndAlso Not System.IO.File.Exists(strEXE) Then Return False
+        strEXE = strEXE.Replace("\"c, IO.Path.DirectorySeparatorChar)
         Dim oInfo As New Diagnostics.ProcessStartInfo
         oInfo.FileName = strEXE
         oInfo.Arguments = strArg

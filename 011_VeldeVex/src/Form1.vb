@@ -8,6 +8,7 @@ Public Class Form1
 
     Private Function StartNewApp(ByVal strEXE As String) As Boolean
         Dim info As New ProcessStartInfo
+        strEXE = strEXE.Replace("\"c, System.IO.Path.DirectorySeparatorChar)
 
         info.FileName = strEXE
 

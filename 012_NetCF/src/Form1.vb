@@ -19,12 +19,12 @@ Public Class Form1
     ' functions
 #Region "my functions"
     ''' <summary>
-    ''' Returns the first *.sms file in \temp, or "" when there is none; callers treat "" as the end
+    ''' Returns the first *.SMS file in the suite's temp folder (\temp on the device), or "" when there is none; callers treat "" as the end
     ''' of the queue. GetFiles does not guarantee any order.
     ''' </summary>
     Private Function GetNextSMS() As String
         ' return "" 0 - no more sms files
-        Dim sDirContents() As String = Directory.GetFiles("\temp", "*.sms")
+        Dim sDirContents() As String = Directory.GetFiles(velsaRia.pelritoUtils.GetTempFolder(), "*.SMS")
         Dim sSMSFile As String
 
         If sDirContents.Length = 0 Then

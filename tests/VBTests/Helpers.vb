@@ -34,6 +34,33 @@ Public Module Helpers
         target.GetType().GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(target, {target, If(e, EventArgs.Empty)})
     End Sub
 
+    ''' <summary>Runs a program's start, closing its forms (after looking at them) once its message loop idles.</summary>
+    Public Sub RunUntilIdle(start As Action, Optional look As Action(Of Form) = Nothing)
+        Dim onIdle As EventHandler = Sub()
+                                         For Each f In Application.OpenForms.Cast(Of Form).ToList()
+                                             If look IsNot Nothing Then look(f)
+                                             f.Close()
+                                         Next
+                                     End Sub
+        AddHandler Application.Idle, onIdle
+        Try
+            start()
+        Finally
+            RemoveHandler Application.Idle, onIdle
+        End Try
+    End Sub
+
+    ''' <summary>Waits until the condition holds, for at most 15 s.</summary>
+    Public Function WaitFor(condition As Func(Of Boolean)) As Boolean
+        Dim deadline = DateTime.Now.AddSeconds(15)
+        Do Until condition()
+            If DateTime.Now > deadline Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        Loop
+        Return True
+    End Function
+
     ''' <summary>What the program stand-ins logged: the names and arguments they were started with.</summary>
     Public Function Started(Optional waitFor As String = Nothing) As String
         Dim log = Path.Combine(AppDir, "started.log")
@@ -43,5 +70,43 @@ Public Module Helpers
             If waitFor Is Nothing OrElse s.Contains(waitFor) OrElse DateTime.Now > deadline Then Return s
             Threading.Thread.Sleep(100)
         Loop
+    End Function
+End Module
+
+''' <summary>The tracker stand-in, started on a free port on 127.0.0.1 for one test.</summary>
+Public Class TrackerStandIn
+    Implements IDisposable
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+    Public ReadOnly Url As String
+    Private ReadOnly _process As Process
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Url = "http://127.0.0.1:" & port & "/"
+        _process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDir, "TrackerServer.exe") & """ " & port & " """ & Folder & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        _process.StandardOutput.ReadLine()
+    End Sub
+
+    Public ReadOnly Property Log As String
+        Get
+            Dim f = Path.Combine(Folder, "tracker.log")
+            Return If(File.Exists(f), File.ReadAllText(f), "")
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _process.Kill()
+        _process.WaitForExit()
+    End Sub
+End Class
+
+Public Module Reflect
+    ''' <summary>A private field of a form, as its own code sees it.</summary>
+    Public Function Field(target As Object, name As String) As Object
+        Return target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(target)
     End Function
 End Module
