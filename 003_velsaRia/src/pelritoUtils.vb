@@ -1398,6 +1398,14 @@ Public Class pelritoUtils
 
     End Function
 
+    Public Shared Sub WipeKmobileData()
+        '--- Managed wipe: removes the k-mobile data this device holds (jobs, forms, maps, cache),
+        '--- every folder under the Daldarix folder; the settings files beside them stay
+        For Each sFolder As String In IO.Directory.GetDirectories(GetMyDaldarixFolder())
+            IO.Directory.Delete(sFolder, True)
+        Next
+    End Sub
+
     Public Shared Function GenerateStartingFOID() As Long
         Dim lTicks As Long = System.DateTime.Now.Ticks
         Return lTicks

@@ -41,7 +41,7 @@ Public Class Form1
     End Sub
     Private Sub RunPostInstall()
         RestoreLostConfig()
-        Dim sConfigFile As String = pelritoUtils.GetMyDaldarixFolder() & "\k-config.txt"
+        Dim sConfigFile As String = pelritoUtils.GetMyDaldarixFolder() & "\K-Config.txt"
         If System.IO.File.Exists(sConfigFile) = False Then
             'KMOBILE HAS JUST BEEN INSTALLED : ENSURE ALL DEFAULTS ARE IN PLACE
             pelritoUtils.CopyFile(pelritoUtils.getAppPath() & "\install\k-config.txt", sConfigFile)
@@ -187,7 +187,7 @@ Public Class Form1
     End Sub
     Private Sub CheckForAlert()
         Dim sTargetFile As String
-        sTargetFile = pelritoUtils.GetMyDaldarixFolder() & "\cache\alert.act"
+        sTargetFile = pelritoUtils.GetMyDaldarixFolder() & "\Cache\alert.act"
         If System.IO.File.Exists(sTargetFile) = False Then Exit Sub
         sTargetFile = pelritoUtils.getAppPath() & "\torreNia.exe"
         If System.IO.File.Exists(sTargetFile) = False Then Exit Sub
@@ -254,7 +254,7 @@ Public Class Form1
     End Sub
 
 
-    Private Sub lnkDevID_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkDevID_Click() Handles mylnkDevID.eMyClick
         If mylnkDevID.GetText().StartsWith("<") = False Then Exit Sub
         StartSipEntry("DEVID", "Device ID", "", "")
     End Sub
