@@ -110,3 +110,35 @@ Public Module Reflect
         Return target.GetType().GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(target)
     End Function
 End Module
+
+Public Module Keypad
+    ''' <summary>Taps the keypad's keys, one for each character (or the one key named whole when asked).</summary>
+    Public Sub Press(sip As pelrito.pelritoSIPControl, keys As String, Optional whole As Boolean = False)
+        For Each key In If(whole, {keys}, keys.Select(Function(c) c.ToString()).ToArray())
+            Dim button = sip.Controls.OfType(Of pelrito.mButton)().First(Function(b) b.lblExtraText.Text = key AndAlso b.Visible)
+            Raise(button, "mButton_Click")
+        Next
+    End Sub
+
+    ''' <summary>The messages 013 queued for the tracker in Daldarix/Cache.</summary>
+    Public Function QueuedMessages() As String
+        Return String.Join(vbLf, Directory.GetFiles(Path.Combine(Daldarix, "Cache"), "P*.msg").Select(Function(f) File.ReadAllText(f)))
+    End Function
+
+    ''' <summary>Ends the processes started from the program folder under this name; True when there was one.</summary>
+    Public Function EndStarted(exe As String) As Boolean
+        Dim found = False
+        For Each p In Process.GetProcesses()
+            Dim cmd = ""
+            Try
+                cmd = File.ReadAllText("/proc/" & p.Id & "/cmdline")
+            Catch
+            End Try
+            If cmd.Contains(exe) Then
+                found = True
+                p.Kill()
+            End If
+        Next
+        Return found
+    End Function
+End Module

@@ -21,7 +21,7 @@ Public Class LauncherTests
         Directory.CreateDirectory(kmatic)
         File.WriteAllText(Path.Combine(kmatic, "K-Config.TXT"), "")
         Launch()
-        Threading.Thread.Sleep(1500)
+        Assert.True(WaitFor(Function() EndStarted("pelritoDeviceSplash.exe")))
         File.Delete(Path.Combine(kmatic, "K-Config.TXT"))
         Assert.DoesNotContain("k-mobile.exe", Started())
     End Sub
