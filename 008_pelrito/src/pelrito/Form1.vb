@@ -22,8 +22,17 @@ Public Class Form1
 
 
     End Sub
+    Private Sub picSketch_MouseDown(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        ' A stroke starts from a snapshot for Undo; it draws on _bmp from the press point while
+        ' TimerMouse repaints the pad, until MouseUp.
+        SaveUndo()
+        _pixDown = New Point(e.X, e.Y)
+        _gBuffer = Graphics.FromImage(_bmp)
+        _bDown = True
+        TimerMouse.Enabled = True
+    End Sub
     Private Sub SaveUndo()
-        _bmp.Save(_sUndoJPG, System.Drawing.Imaging.ImageFormat.Jpeg)
+        _bmp.Save(_sUndoJPG.Replace("\"c, Path.DirectorySeparatorChar), System.Drawing.Imaging.ImageFormat.Jpeg)
     End Sub
     ''' <summary>
     ''' When the points are within 1/20 of the bitmap height apart vertically (or 1/20 of the width
@@ -107,11 +116,11 @@ Public Class Form1
         g = Graphics.FromImage(_bmp)
         ' The ring is 50 pixels across, centred on the press point. The four ticks run from 27.5
         ' to 55 pixels out.
-        g.DrawEllipse(New Pen(_colDrawColor, 5), iX - (r / 2), iY - (r / 2), r, r)
-        g.DrawLine(New Pen(_colDrawColor, 2), iX - l, iY, iX - (l / 2), iY)
-        g.DrawLine(New Pen(_colDrawColor, 2), iX, iY - l, iX, iY - (l / 2))
-        g.DrawLine(New Pen(_colDrawColor, 2), iX + l, iY, iX + (l / 2), iY)
-        g.DrawLine(New Pen(_colDrawColor, 2), iX, iY + l, iX, iY + (l / 2))
+        g.DrawEllipse(New Pen(_colDrawColor, 5), CInt(iX - (r / 2)), CInt(iY - (r / 2)), r, r)
+        g.DrawLine(New Pen(_colDrawColor, 2), iX - l, iY, CInt(iX - (l / 2)), iY)
+        g.DrawLine(New Pen(_colDrawColor, 2), iX, iY - l, iX, CInt(iY - (l / 2)))
+        g.DrawLine(New Pen(_colDrawColor, 2), iX + l, iY, CInt(iX + (l / 2)), iY)
+        g.DrawLine(New Pen(_colDrawColor, 2), iX, iY + l, iX, CInt(iY + (l / 2)))
         g.Dispose()
         RefreshDisplay()
     End Sub
@@ -149,7 +158,7 @@ Public Class Form1
         g = Graphics.FromImage(_bmp)
         ' The shaft stops at the base of the head (P2) instead of the press point, so the thick
         ' pen doesn't show past the tip.
-        g.DrawLine(New Pen(_colDrawColor, _iPenWid + 1), p1.X, p1.Y, myP2.X, _bmp.Height - myP2.Y)
+        g.DrawLine(New Pen(_colDrawColor, _iPenWid + 1), p1.X, p1.Y, CInt(myP2.X), CInt(_bmp.Height - myP2.Y))
         Dim myLP As List(Of Point) = New List(Of Point)
         myLP.Add(p2)
         myLP.Add(New Point(myP3.X, _bmp.Height - myP3.Y))
@@ -246,7 +255,7 @@ Public Class Form1
     End Sub
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSave.Click
 
-        _bmp.Save(_sJPG, System.Drawing.Imaging.ImageFormat.Jpeg)
+        _bmp.Save(_sJPG.Replace("\"c, Path.DirectorySeparatorChar), System.Drawing.Imaging.ImageFormat.Jpeg)
         ' The marker with the saved path is written only in edit mode; a new sketch is saved to
         ' the default temp path.
         If _bAppend Then DropMarker(_sJPG)
@@ -734,7 +743,7 @@ Public Class Form1
         R = iX / 2
         ' R is used as the diameter, a quarter of the width; at width 240 the circle is 60 across,
         ' centred.
-        g.DrawEllipse(New Pen(_colDrawColor, 5), iX - (R / 2), iY - (R / 2), R, R)
+        g.DrawEllipse(New Pen(_colDrawColor, 5), CInt(iX - (R / 2)), CInt(iY - (R / 2)), R, R)
         g.Dispose()
 
         RefreshDisplay()
@@ -748,7 +757,7 @@ Public Class Form1
         Dim iY As Integer
         iY = (_bmp.Height / 2)
 
-        g.DrawRectangle(New Pen(_colDrawColor, 5), iX - (iXSquareSize / 2), iY - (iYSquareSize / 2), iXSquareSize, iYSquareSize)
+        g.DrawRectangle(New Pen(_colDrawColor, 5), CInt(iX - (iXSquareSize / 2)), CInt(iY - (iYSquareSize / 2)), iXSquareSize, iYSquareSize)
         g.Dispose()
 
         RefreshDisplay()
