@@ -635,7 +635,7 @@ Public Class frmSync
         Dim sOutboxfolder As String = pelritoUtils.GetMyDaldarixFolder() & "\OutBox"
         Dim sDevice As String = pelritoUtils.GetConfigSetting("DEVICE")
         Try
-            sAllFiles = System.IO.Directory.GetFiles(sOutboxfolder, "*.jpg")
+            sAllFiles = System.IO.Directory.GetFiles(sOutboxfolder, "*.JPG")
             If sAllFiles.Count <= 0 Then Return True
             Dim oZip As New C1.C1Zip.C1ZipFile
             Dim iZipCount As Integer = 999
@@ -1293,6 +1293,7 @@ Public Class frmSync
                 If _bManagedGPRS Then UpdateConnectivityStatus()
                 sLocalFile = ""
                 Dim sDestFolder As String
+                Dim sCSVtoConvert As String = ""
 
                 If System.IO.Path.GetExtension(sRemoteFile).ToUpper = ".JFL" Then
                     sDestFolder = pelritoUtils.GetMyJobDataFolder() & "\" & System.IO.Path.GetFileNameWithoutExtension(sRemoteFile)
@@ -1305,11 +1306,10 @@ Public Class frmSync
                         sLanviVanCSVfolder = sSubFolder
                     Else
                         sSubFolder = pelritoUtils.GetMyJobDataFolder() & "\" & System.IO.Path.GetFileNameWithoutExtension(sRemoteFile)
-                        sSubFolder = ""
+                        sCSVtoConvert = sSubFolder & "\" & System.IO.Path.GetFileName(sRemoteFile)
                     End If
                     System.IO.Directory.CreateDirectory(sSubFolder)
                     sLocalFile = sSubFolder & "\" & System.IO.Path.GetFileName(sRemoteFile)
-                    If sSubFolder = "" Then ConvertCSVtoJFL(sLocalFile)
 
                 Else
                     sDestFolder = pelritoUtils.GetMyDaldarixFolder() & "\inbox"
@@ -1325,6 +1325,7 @@ Public Class frmSync
                 If Not myFTP.RetrieveFromFTP(sRemoteFile, sLocalFile, True) Then
                     Return False
                 End If
+                If sCSVtoConvert <> "" Then ConvertCSVtoJFL(sCSVtoConvert)
 
                 _iDownloadCount += 1
 
@@ -1385,7 +1386,7 @@ Public Class frmSync
     End Function
 
     Private Sub ApplyLevelsToOverlay(sMapName As String, sMapLevelDef As String)
-        Dim sOverlay As String = pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.TXT"
+        Dim sOverlay As String = pelritoUtils.GetMyDaldarixFolder() & "\K-Overlay.txt"
         Dim sLevels As List(Of String) = sMapLevelDef.Split(",").ToList
         Dim iLevel As Integer
         Dim listSearchLevels As New List(Of String)
@@ -1527,7 +1528,7 @@ Public Class frmSync
     End Sub
 
     Private Function ProcessManagedForms() As Boolean
-        Dim sFormMatrixFile As String = pelritoUtils.GetMyDaldarixFolder() & "\Inbox\K-FormMatrix.TXT"
+        Dim sFormMatrixFile As String = pelritoUtils.GetMyDaldarixFolder() & "\inbox\K-FormMatrix.TXT"
         UpdateStatus("Reading form matrix")
         If Not System.IO.File.Exists(sFormMatrixFile) Then Return True
 
@@ -1560,7 +1561,7 @@ Public Class frmSync
     End Function
 
     Private Function ProcessManagedMaps() As Boolean
-        Dim sMapMatrixFile As String = pelritoUtils.GetMyDaldarixFolder() & "\Inbox\K-BackgroundMatrix.txt"
+        Dim sMapMatrixFile As String = pelritoUtils.GetMyDaldarixFolder() & "\inbox\K-BackgroundMatrix.txt"
         If Not System.IO.File.Exists(sMapMatrixFile) Then Return True
         UpdateStatus("Managing Maps...")
         Dim sUsername = pelritoUtils.GetConfigSetting("USERNAME")
@@ -1657,7 +1658,7 @@ Public Class frmSync
         sZIP &= "\k-mobile" & sVersion & sPocketPC & ".ZIP"
         If Not System.IO.File.Exists(sZIP) Then
             UpdateStatus("Downloading Patch" & sVersion)
-            myFTP.Configure("updates.example", "YOUR_FTP_USERNAME", "YOUR_FTP_PASSWORD", 21)
+            myFTP.Configure(GetUpdateHost(), "YOUR_FTP_USERNAME", "YOUR_FTP_PASSWORD", 21)
             myFTP.connect(True)
             myFTP.RetrieveFromFTP(saltFTP, sZIP, False)
             myFTP.connect(False)
@@ -1722,9 +1723,16 @@ Public Class frmSync
         End Try
     End Sub
 
+    Private Function GetUpdateHost() As String
+        ' UPDATEHOST in K-Config points the ping and the patch download at another server.
+        Dim sHost As String = pelritoUtils.GetConfigSetting("UPDATEHOST")
+        If sHost = "" Then sHost = "updates.example"
+        Return sHost
+    End Function
+
     Private Sub initTracking()
         _myTracker = New obraNex.Tracker
-        Dim sServer As String = "http://updates.example"
+        Dim sServer As String = "http://" & GetUpdateHost()
         _myTracker.SetServer(sServer)
         AddHandler _myTracker.QueueChanged, AddressOf TrackerResponce
     End Sub

@@ -372,12 +372,12 @@ Public Class pelritoUtils
         '--- first try to find the image in the LowRes folder
 
         If pixels(2) <> 2 Then
-            Dim sMyFile As String = getAppPath() & "\LowResResources\" & sFile
+            Dim sMyFile As String = IO.Path.Combine(getAppPath(), "LowResResources", sFile)
             If IO.File.Exists(sMyFile) Then Return sMyFile
         End If
 
 
-        Return getAppPath() & "\Resources\" & sFile
+        Return IO.Path.Combine(getAppPath(), "Resources", sFile)
 
     End Function
     Public Shared Sub PowerGPRS(ByVal iPowerMode As Integer)
