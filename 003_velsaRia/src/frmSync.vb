@@ -1597,7 +1597,8 @@ Public Class frmSync
 
     Private Sub TransferToUSB(sUSBdrive As String)
         Dim sSendFolder As String = pelritoUtils.GetMyDaldarixFolder() & "\OutBox"
-        Dim sUSBTransferFolder As String = sUSBdrive & ":\K-TransferBox"
+        Dim sUSBTransferFolder As String = sUSBdrive & IO.Path.VolumeSeparatorChar & "\K-TransferBox"
+
         If Not USBpresent(sUSBTransferFolder) Then
             UpdateStatus("USB Transfer Failed")
             Exit Sub

@@ -50,9 +50,9 @@ Public Module Helpers
         End Try
     End Sub
 
-    ''' <summary>Waits until the condition holds, for at most 15 s.</summary>
-    Public Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Dim deadline = DateTime.Now.AddSeconds(15)
+    ''' <summary>Waits until the condition holds, pumping the forms' messages, for at most the given seconds.</summary>
+    Public Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
         Do Until condition()
             If DateTime.Now > deadline Then Return False
             Application.DoEvents()
