@@ -10,6 +10,8 @@ Public Class CloudSync
         Dim s = Servers
         s.Put("Bob/A1.JFL", "{_CLASS:""JOBHEADER"",NAME:""A1""}," & vbCrLf)
         s.Put("Bob/Plots.CSV", "ID,Name,Depth" & vbCrLf & "P1,Pump,3" & vbCrLf)
+        s.Put("Bob/Cem_burialrecords.CSV", "PlotID,Section,Row,Number,Surname,Forename,Age,Year,Notes,Type,Ref,Plot" & vbCrLf & "P1,A,1,2,Smith,John,80,2001,none,grave,R1,Plot1" & vbCrLf)
+        s.Put("Bob/Cem_deeds.CSV", "PlotID,Section,Row,Number,Owner" & vbCrLf & "P1,A,1,2,Jones" & vbCrLf)
         SyncServers.Zip(Path.Combine(s.Company, "Bob", "Site.ZFL"), "Site.JFL")
         s.Put("GlobalSync/K-CompanyConfig.txt", "COMPANYSETTING:""yes"",")
         s.Put("GlobalSync/K-FormMatrix.TXT", "Survey|TREE|Bob=True" & vbCrLf)
@@ -77,7 +79,14 @@ Public Class CloudSyncTests
     End Sub
 
     <Fact>
+    Public Sub ConvertsBurialAndDeedRecordsToAJob()
+        Assert.Equal("{_CLASS:""PLOT"",_FOID:""P1"",_GEOM:""POINT(0 0)"",_STYLE:""Yellow,1"",Section:""A"",Row:""1"",Number:""2"",Surname:""Smith"",Forename:""John"",Age:""80"",Year:""2001"",Notes:""none"",Type:""grave"",Ref:""R1"",Plot:""Plot1"",D_Owner:""Jones""},",
+                     File.ReadAllText(Local("MobileData", "Cem", "Cem.JFL")).Trim())
+    End Sub
+
+    <Fact>
     Public Sub UnpacksAssignmentZips()
+
         Assert.Equal("Site.JFL", File.ReadAllText(Local("MobileData", "Site", "Site.JFL")))
         Assert.Empty(Directory.GetFiles(Local("inbox"), "*.ZFL"))
     End Sub
