@@ -89,7 +89,9 @@ Public Class Form1
         Dim sPath As String
 
 
-        sPath = "c:\program files\Trimble\Camera\Yuma2Camera.exe"
+        sPath = IO.Path.GetFullPath("c:\program files\Trimble\Camera\Yuma2Camera.exe")
+
+
 
         ' If the exe is absent, _CameraProcess stays Nothing; KillCameraApp's Try absorbs that.
         If System.IO.File.Exists(sPath) = False Then

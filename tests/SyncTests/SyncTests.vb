@@ -104,7 +104,8 @@ Public Class SyncTests
         File.WriteAllText(Path.Combine(Daldarix, "K-CompanyConfig.txt"), "VERSIONREQUIRED:""2.1.0"",")
         SyncServers.Zip(Path.Combine(_servers.Updates, "updates.example", "apps", "k-mobile210WM.zip"), "k-mobile.exe", "Resources/new.png")
         Dim f As velsaRia.frmSync = Nothing
-        RunUntilIdle(Sub() f = RunSync(), Sub(dialog) If dialog Is f Then Throw New InvalidOperationException())
+        AnswerDialogs(Sub() f = RunSync(), "OK")   ' "A Reboot is required"
+
         Dim patch = Path.Combine(Temp, "Patches", "210")
         Assert.Equal("Resources/new.png", File.ReadAllText(Path.Combine(patch, "Resources", "new.png")))
         Assert.Equal("2.1.0", pelritoUtils.GetConfigSetting("VERSIONREQUIRED"))

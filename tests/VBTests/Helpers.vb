@@ -50,6 +50,22 @@ Public Module Helpers
         End Try
     End Sub
 
+    ''' <summary>Runs an action, answering each modal dialog it opens with the named button (or closing it).</summary>
+    Public Sub AnswerDialogs(start As Action, answer As String)
+        Dim onIdle As EventHandler = Sub()
+                                         For Each d In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                             Dim b = d.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = answer)
+                                             If b IsNot Nothing Then b.PerformClick() Else d.Close()
+                                         Next
+                                     End Sub
+        AddHandler Application.Idle, onIdle
+        Try
+            start()
+        Finally
+            RemoveHandler Application.Idle, onIdle
+        End Try
+    End Sub
+
     ''' <summary>Waits until the condition holds, pumping the forms' messages, for at most the given seconds.</summary>
     Public Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
         Dim deadline = DateTime.Now.AddSeconds(seconds)
