@@ -166,7 +166,6 @@ namespace AWCLibrary
                 revision = ((value >> 24) & 0xff).ToString() + "." + ((value >> 16) & 0xff).ToString() + "." + ((value >> 8) & 0xff).ToString();
                 if ((value & 0xff) != 0)
                     revision = revision + "." + ((value & 0xff)).ToString();
-
             }
             else
                 revision = null;

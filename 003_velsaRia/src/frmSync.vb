@@ -1598,7 +1598,6 @@ Public Class frmSync
     Private Sub TransferToUSB(sUSBdrive As String)
         Dim sSendFolder As String = pelritoUtils.GetMyDaldarixFolder() & "\OutBox"
         Dim sUSBTransferFolder As String = sUSBdrive & IO.Path.VolumeSeparatorChar & "\K-TransferBox"
-
         If Not USBpresent(sUSBTransferFolder) Then
             UpdateStatus("USB Transfer Failed")
             Exit Sub

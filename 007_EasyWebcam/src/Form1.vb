@@ -91,8 +91,6 @@ Public Class Form1
 
         sPath = IO.Path.GetFullPath("c:\program files\Trimble\Camera\Yuma2Camera.exe")
 
-
-
         ' If the exe is absent, _CameraProcess stays Nothing; KillCameraApp's Try absorbs that.
         If System.IO.File.Exists(sPath) = False Then
             MessageBox.Show("Yuma Camera App not found")

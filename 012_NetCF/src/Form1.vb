@@ -19,7 +19,8 @@ Public Class Form1
     ' functions
 #Region "my functions"
     ''' <summary>
-    ''' Returns the first *.SMS file in the suite's temp folder (\temp on the device), or "" when there is none; callers treat "" as the end
+    ''' Returns the first *.SMS file in the suite's temp folder (\temp on the device), or "" when
+    ''' there is none; callers treat "" as the end
     ''' of the queue. GetFiles does not guarantee any order.
     ''' </summary>
     Private Function GetNextSMS() As String

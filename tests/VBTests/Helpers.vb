@@ -36,33 +36,31 @@ Public Module Helpers
 
     ''' <summary>Runs a program's start, closing its forms (after looking at them) once its message loop idles.</summary>
     Public Sub RunUntilIdle(start As Action, Optional look As Action(Of Form) = Nothing)
-        Dim onIdle As EventHandler = Sub()
-                                         For Each f In Application.OpenForms.Cast(Of Form).ToList()
-                                             If look IsNot Nothing Then look(f)
-                                             f.Close()
-                                         Next
-                                     End Sub
-        AddHandler Application.Idle, onIdle
-        Try
-            start()
-        Finally
-            RemoveHandler Application.Idle, onIdle
-        End Try
+        WhileIdle(start, Sub()
+                             For Each f In Application.OpenForms.Cast(Of Form).ToList()
+                                 If look IsNot Nothing Then look(f)
+                                 f.Close()
+                             Next
+                         End Sub)
     End Sub
 
     ''' <summary>Runs an action, answering each modal dialog it opens with the named button (or closing it).</summary>
     Public Sub AnswerDialogs(start As Action, answer As String)
-        Dim onIdle As EventHandler = Sub()
-                                         For Each d In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
-                                             Dim b = d.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = answer)
-                                             If b IsNot Nothing Then b.PerformClick() Else d.Close()
-                                         Next
-                                     End Sub
-        AddHandler Application.Idle, onIdle
+        WhileIdle(start, Sub()
+                             For Each d In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                 Dim b = d.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = answer)
+                                 If b IsNot Nothing Then b.PerformClick() Else d.Close()
+                             Next
+                         End Sub)
+    End Sub
+
+    Private Sub WhileIdle(start As Action, onIdle As Action)
+        Dim handler As EventHandler = Sub() onIdle()
+        AddHandler Application.Idle, handler
         Try
             start()
         Finally
-            RemoveHandler Application.Idle, onIdle
+            RemoveHandler Application.Idle, handler
         End Try
     End Sub
 
