@@ -101,12 +101,21 @@ int AccelerometerSetPerspective(sensor *s, int perspective) { s->perspective = p
 /* proximity=<n>; light=<n> */
 sensor *ProximityInit(void) { return open_sensor(); }
 int ProximityDeinit(sensor *s) { return close_sensor(s); }
-int GetProximity(sensor *s, int *value) { char v[64]; *value = number("proximity"); return reading("proximity", v, sizeof v); }
+/* One reading, read once: 0 and FALSE when the device has none. */
+static int level(const char *key, int *value)
+{
+    char v[64];
+    int found = reading(key, v, sizeof v);
+    *value = found ? atoi(v) : 0;
+    return found;
+}
+
+int GetProximity(sensor *s, int *value) { return level("proximity", value); }
 int ProximityWaitForEvent(sensor *s, uint32_t timeout) { return wait_for_event(s, timeout); }
 int ProximityCancelWait(sensor *s) { return cancel_wait(s); }
 
 sensor *PhotometerInit(void) { return open_sensor(); }
 int PhotometerDeinit(sensor *s) { return close_sensor(s); }
-int GetPhotometer(sensor *s, int *value) { char v[64]; *value = number("light"); return reading("light", v, sizeof v); }
+int GetPhotometer(sensor *s, int *value) { return level("light", value); }
 int PhotometerWaitForEvent(sensor *s, uint32_t timeout) { return wait_for_event(s, timeout); }
 int PhotometerCancelWait(sensor *s) { return cancel_wait(s); }
