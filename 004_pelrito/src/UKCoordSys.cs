@@ -440,8 +440,6 @@ namespace pelrito
                 dLat = dN / 100000;
             }
 
-            dAlt = dZ;
-            
             return ret;
         }
 

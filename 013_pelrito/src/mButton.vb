@@ -271,7 +271,7 @@ Public Class mButton
 
     End Sub
 
-    Private Sub mButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click
+    Private Sub mButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click, MyBase.DoubleClick
 
         _bClicked = True
         ' Only scroll-out tiles stay marked as clicked and show the dark click colour. eClicked is
@@ -332,7 +332,7 @@ Public Class mButton
 
     End Sub
 
-    Private Sub picBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles picBtn.Click
+    Private Sub picBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles picBtn.Click, picBtn.DoubleClick
         mButton_Click(sender, e)
     End Sub
 

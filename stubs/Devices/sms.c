@@ -10,8 +10,8 @@
 static void put_utf16(FILE *f, const unsigned char *p, long n)
 {
     for (long i = 0; n < 0 || i < n; i++) {
-        unsigned c = p[2 * i] | (p[2 * i + 1] << 8);
         if (n < 0 && p[2 * i] == 0) break; /* the address carries a single zero byte at its end */
+        unsigned c = p[2 * i] | (p[2 * i + 1] << 8);
         if (c >= 0xD800 && c < 0xDC00 && (n < 0 || i + 1 < n)) {
             unsigned lo = p[2 * i + 2] | (p[2 * i + 3] << 8);
             c = 0x10000 + ((c - 0xD800) << 10) + (lo - 0xDC00);

@@ -10,7 +10,25 @@ static class ProgramStandIn
     static void Main(string[] args)
     {
         string exe = Assembly.GetEntryAssembly().Location;
-        File.AppendAllText(Path.Combine(Path.GetDirectoryName(exe), "started.log"),
-            Path.GetFileName(exe) + " " + string.Join(" ", args) + "\n");
+        byte[] line = System.Text.Encoding.UTF8.GetBytes(Path.GetFileName(exe) + " " + string.Join(" ", args) + "\n");
+        while (true)
+        {
+            try
+            {
+                // held exclusively (Mono needs the lock besides the share mode), so that helpers
+                // started together do not mix their lines
+                using (var log = new FileStream(Path.Combine(Path.GetDirectoryName(exe), "started.log"), FileMode.OpenOrCreate, FileAccess.Write, FileShare.None))
+                {
+                    log.Lock(0, 1);
+                    log.Seek(0, SeekOrigin.End);
+                    log.Write(line, 0, line.Length);
+                }
+                return;
+            }
+            catch (IOException)
+            {
+                System.Threading.Thread.Sleep(20);
+            }
+        }
     }
 }

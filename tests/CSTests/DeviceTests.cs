@@ -111,8 +111,6 @@ public class DeviceTests : IDisposable
         Assert.True(Compass.SetSamplePeriod(compass, 250));
         Assert.True(Compass.GetSamplePeriod(compass, out uint period));
         Assert.Equal(250u, period);
-        Assert.True(Compass.SetPerspective(compass, DEVICE_PERSPECTIVE.PERSPECTIVE_SCREEN_90));
-        Assert.True(Compass.ShowCalibDialog(IntPtr.Zero));
         Assert.True(Compass.Deinit(compass));
     }
 

@@ -11,7 +11,10 @@ public class TrackerTests
     // A one-shot HTTP listener on 127.0.0.1 that answers each request with the given body.
     static HttpListener Listen(Func<string, string> answer, out string server)
     {
-        var port = new Random().Next(20000, 40000);
+        var probe = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 0);
+        probe.Start();
+        var port = ((IPEndPoint)probe.LocalEndpoint).Port;
+        probe.Stop();
         var l = new HttpListener();
         server = "http://127.0.0.1:" + port + "/";
         l.Prefixes.Add(server);

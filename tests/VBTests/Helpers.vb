@@ -148,7 +148,7 @@ Public Module Keypad
                 cmd = File.ReadAllText("/proc/" & p.Id & "/cmdline")
             Catch
             End Try
-            If cmd.Contains(exe) Then
+            If cmd.Split(ChrW(0)).Any(Function(arg) arg.StartsWith(AppDir) AndAlso arg.EndsWith(exe)) Then
                 found = True
                 p.Kill()
             End If

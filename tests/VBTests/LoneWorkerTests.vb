@@ -27,6 +27,19 @@ Public Class LoneWorkerTests
     End Sub
 
     <Fact>
+    Public Sub APinTypedWithQuickTapsIsTakenWhole()
+        Dim f = Open()
+        ' under Mono a second tap within half a second arrives as DoubleClick, on the key or on its picture
+        For Each tap In {("1", "OnClick", False), ("2", "OnDoubleClick", True), ("3", "OnClick", True), ("4", "OnDoubleClick", False)}
+            Dim key As Control = f.mySIP.Controls.OfType(Of pelrito.mButton)().First(Function(b) b.lblExtraText.Text = tap.Item1)
+            If tap.Item3 Then key = CType(key, pelrito.mButton).picBtn
+            GetType(Control).GetMethod(tap.Item2, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(key, {EventArgs.Empty})
+        Next
+        Assert.Equal("Active", pelritoUtils.GetConfigSetting("LONEWORKER"))
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub AWrongPinAtStartClosesWithoutTracking()
         Dim f = Open()
         Press(f.mySIP, "9999")
