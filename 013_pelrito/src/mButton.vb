@@ -368,6 +368,7 @@ Public Class mButton
             lblExtraText.Height = pelritoUtils.pixels(64)
             ' The caption label only forwards clicks on a PC.
             AddHandler Me.lblExtraText.Click, AddressOf myLabel_Click
+            AddHandler Me.lblExtraText.DoubleClick, AddressOf myLabel_Click
         End If
 
         BX = pelritoUtils.pixels(116)

@@ -29,11 +29,11 @@ Public Class LoneWorkerTests
     <Fact>
     Public Sub APinTypedWithQuickTapsIsTakenWhole()
         Dim f = Open()
-        ' under Mono a second tap within half a second arrives as DoubleClick, on the key or on its picture
-        For Each tap In {("1", "OnClick", False), ("2", "OnDoubleClick", True), ("3", "OnClick", True), ("4", "OnDoubleClick", False)}
-            Dim key As Control = f.mySIP.Controls.OfType(Of pelrito.mButton)().First(Function(b) b.lblExtraText.Text = tap.Item1)
-            If tap.Item3 Then key = CType(key, pelrito.mButton).picBtn
-            GetType(Control).GetMethod(tap.Item2, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(key, {EventArgs.Empty})
+        ' under Mono a second tap within half a second arrives as DoubleClick, on the key's text, picture or face
+        For Each tap In {("1", "OnClick", 0), ("2", "OnDoubleClick", 0), ("3", "OnDoubleClick", 1), ("4", "OnDoubleClick", 2)}
+            Dim key = f.mySIP.Controls.OfType(Of pelrito.mButton)().First(Function(b) b.lblExtraText.Text = tap.Item1)
+            Dim target = {key.lblExtraText, key.picBtn, CType(key, Control)}(tap.Item3)
+            GetType(Control).GetMethod(tap.Item2, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {EventArgs.Empty})
         Next
         Assert.Equal("Active", pelritoUtils.GetConfigSetting("LONEWORKER"))
         f.Close()
