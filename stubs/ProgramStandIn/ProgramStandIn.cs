@@ -10,6 +10,7 @@ static class ProgramStandIn
     static void Main(string[] args)
     {
         string exe = Assembly.GetEntryAssembly().Location;
+        string logFile = Path.Combine(Path.GetDirectoryName(exe), "started.log");
         byte[] line = System.Text.Encoding.UTF8.GetBytes(Path.GetFileName(exe) + " " + string.Join(" ", args) + "\n");
         while (true)
         {
@@ -17,7 +18,7 @@ static class ProgramStandIn
             {
                 // held exclusively (Mono needs the lock besides the share mode), so that helpers
                 // started together do not mix their lines
-                using (var log = new FileStream(Path.Combine(Path.GetDirectoryName(exe), "started.log"), FileMode.OpenOrCreate, FileAccess.Write, FileShare.None))
+                using (var log = new FileStream(logFile, FileMode.OpenOrCreate, FileAccess.Write, FileShare.None))
                 {
                     log.Lock(0, 1);
                     log.Seek(0, SeekOrigin.End);

@@ -56,9 +56,8 @@ public class UKCoordSysTests
         Assert.InRange(e, 530000, 531500);
         Assert.InRange(n, 179000, 181000);
 
-        // an OSTN15 file beside the named 02 file is taken instead, with its height shift (+51.5 m)
+        // an OSTN15 file in place of the named 02 file is taken instead, with its height shift (+51.5 m)
         string ostn02 = Path.Combine(dir, "ostn02.dat");
-        File.Copy(grid, ostn02);
         using (var w = new BinaryWriter(File.Create(Path.Combine(dir, "ostn15.dat"))))
             for (int i = 0; i < 200000; i++) { w.Write((short)1000); w.Write((short)2000); w.Write((short)1500); }
         Assert.True(cs.SetCoordSystem(1, ostn02));
