@@ -198,7 +198,7 @@ Public Class frmSync
                 iFirstNonHeaderPos = iPos
             End If
 
-            iPos += sNextLine.Length + 2 '(+2 for CR LF
+            iPos += 1
         Loop
         myReader.Close()
         If iFirstNonHeaderPos = -1 Then
@@ -207,7 +207,9 @@ Public Class frmSync
             Return False
         End If
         myReader = New System.IO.StreamReader(sJOB)
-        myReader.BaseStream.Position = iFirstNonHeaderPos
+        For i As Integer = 1 To iFirstNonHeaderPos
+            myReader.ReadLine()
+        Next
         Dim myWriter As New System.IO.StreamWriter(sPartialJOB)
 
         myWriter.WriteLine(sHeaderLine)
@@ -889,54 +891,57 @@ Public Class frmSync
             sLastPlot = ""
             sFeatureLine = ""
             iextrasCount = 0
-            Do
-                sLine = myReader.ReadLine()
-                If sLine Is Nothing Then Exit Do
-                If sLanviVanFields Is Nothing Then
-                    sLanviVanFields = sLine.Split(",")
-                Else
-                    If sLine.Length > 16 And sLine.Replace(",", "").Length > 16 Then
-                        If sLine.Contains("""") Then sLine = ReplaceQuotedFields(sLine)
-                        sFlds = sLine.Split(",")
-                        sPlotID = sFlds(0)
-                        If sPlotID = "" Then sPlotID = sFlds(1) & "~" & sFlds(2) & "~" & sFlds(3)
-                        If sPlotID = "~~" Then Continue Do
-                        If sPlotID = sLastPlot Then ' if generate new line for Plot
-                            sAddFeature = ""
-                            iextrasCount += 1
-                            sExtraBurials = mkPrefixString(iextrasCount)
-                            sAddFeature &= sExtraBurials & " " & sLanviVanFields(11) & ":""" & sFlds(11) & ""","
-                            sAddFeature &= sExtraBurials & " " & sLanviVanFields(6) & ":""" & sFlds(6) & ""","
-                            sAddFeature &= sExtraBurials & " " & sLanviVanFields(5) & ":""" & sFlds(5) & ""","
-                            sAddFeature &= sExtraBurials & " " & sLanviVanFields(7) & ":""" & sFlds(7) & ""","
-                            sAddFeature &= sExtraBurials & " " & sLanviVanFields(8) & ":""" & sFlds(8) & """"
-                            sFeatureLine &= "," & sAddFeature
-                        Else
-                            If sFeatureLine <> "" Then myWriter.WriteLine("{" & sFeatureLine & "},")
-                            sFeatureLine = "_CLASS:""PLOT"",_FOID:""" & sPlotID & """,_GEOM:""POINT(0 0)"",_STYLE:""Yellow,1"""
-                            For ix As Integer = 1 To sFlds.Length - 1
-                                Try
-                                    If sLanviVanFields(ix) <> "" Then
-                                        sFeatureLine &= "," & sLanviVanFields(ix) & ":""" & sFlds(ix) & """"
-                                    End If
-                                Catch
-                                    sFeatureLine = ""
-                                    Exit For ' something wrong with CSV file
-                                End Try
-                            Next
-                            sLastPlot = sPlotID
-                            iextrasCount = 0
-                            sDeedInfo = GetDeedInfo(sPlotID, sDeedCSV)
-                            If sDeedInfo <> "" Then
-                                sFeatureLine &= "," & sDeedInfo
+            Try
+                Do
+                    sLine = myReader.ReadLine()
+                    If sLine Is Nothing Then Exit Do
+                    If sLanviVanFields Is Nothing Then
+                        sLanviVanFields = sLine.Split(",")
+                    Else
+                        If sLine.Length > 16 And sLine.Replace(",", "").Length > 16 Then
+                            If sLine.Contains("""") Then sLine = ReplaceQuotedFields(sLine)
+                            sFlds = sLine.Split(",")
+                            sPlotID = sFlds(0)
+                            If sPlotID = "" Then sPlotID = sFlds(1) & "~" & sFlds(2) & "~" & sFlds(3)
+                            If sPlotID = "~~" Then Continue Do
+                            If sPlotID = sLastPlot Then ' if generate new line for Plot
+                                sAddFeature = ""
+                                iextrasCount += 1
+                                sExtraBurials = mkPrefixString(iextrasCount)
+                                sAddFeature &= sExtraBurials & " " & sLanviVanFields(11) & ":""" & sFlds(11) & ""","
+                                sAddFeature &= sExtraBurials & " " & sLanviVanFields(6) & ":""" & sFlds(6) & ""","
+                                sAddFeature &= sExtraBurials & " " & sLanviVanFields(5) & ":""" & sFlds(5) & ""","
+                                sAddFeature &= sExtraBurials & " " & sLanviVanFields(7) & ":""" & sFlds(7) & ""","
+                                sAddFeature &= sExtraBurials & " " & sLanviVanFields(8) & ":""" & sFlds(8) & """"
+                                sFeatureLine &= "," & sAddFeature
+                            Else
+                                If sFeatureLine <> "" Then myWriter.WriteLine("{" & sFeatureLine & "},")
+                                sFeatureLine = "_CLASS:""PLOT"",_FOID:""" & sPlotID & """,_GEOM:""POINT(0 0)"",_STYLE:""Yellow,1"""
+                                For ix As Integer = 1 To sFlds.Length - 1
+                                    Try
+                                        If sLanviVanFields(ix) <> "" Then
+                                            sFeatureLine &= "," & sLanviVanFields(ix) & ":""" & sFlds(ix) & """"
+                                        End If
+                                    Catch
+                                        sFeatureLine = ""
+                                        Exit For ' something wrong with CSV file
+                                    End Try
+                                Next
+                                sLastPlot = sPlotID
+                                iextrasCount = 0
+                                sDeedInfo = GetDeedInfo(sPlotID, sDeedCSV)
+                                If sDeedInfo <> "" Then
+                                    sFeatureLine &= "," & sDeedInfo
+                                End If
                             End If
                         End If
                     End If
-                End If
-            Loop
-            If sFeatureLine <> "" Then myWriter.WriteLine("{" & sFeatureLine & "},")
-            myReader.Close()
-            myWriter.Close()
+                Loop
+                If sFeatureLine <> "" Then myWriter.WriteLine("{" & sFeatureLine & "},")
+            Finally
+                myReader.Close()
+                myWriter.Close()
+            End Try
         End If
 
     End Function
@@ -1333,6 +1338,7 @@ Public Class frmSync
             If sLanviVanCSVfolder <> "" Then ConvertLANVIVANCSVtoJFL(sLanviVanCSVfolder)
 
         Catch ex As Exception
+            UpdateStatus("GetErr:" & ex.Message)
             Return False
         End Try
         Return True
@@ -1380,6 +1386,7 @@ Public Class frmSync
             Next
             Return True
         Catch ex As Exception
+            UpdateStatus("GetErr:" & ex.Message)
             Return False
         End Try
         Return True

@@ -77,6 +77,7 @@ Public Class pelritoFTP
                 pauseForSecs(1)
             ElseIf step1 = 2 Then
                 RaiseEvent eErrorMessage("Company Login Failed")
+                _client.Disconnect()
                 pauseForSecs(1)
             Else
                 RaiseEvent eErrorMessage("Cerr:" & step1 & " " & _sHostname)
@@ -121,6 +122,7 @@ Public Class pelritoFTP
             'Check File Size
             If _client.GetFileLength(sTmp) <> pelritoUtils.GetFileLength(sSourceName) Then
                 RaiseEvent eErrorMessage(Path.GetFileName(sSourceName) & ":" & "CheckFail")
+                DeleteFromFTP(sTmp)
                 Return False
             End If
             _client.Rename(sTmp, sTargetName)
@@ -246,12 +248,14 @@ Public Class pelritoFTP
             _client.GetFile(sRemoteFile, sTmp)
             If _client.GetFileLength(sRemoteFile) <> pelritoUtils.GetFileLength(sTmp) Then
                 RaiseEvent eErrorMessage(Path.GetFileName(sLocalFile) & ":" & "CheckFail")
+                DeleteFile(sTmp)
                 Return False
             End If
 
 
             If Not CopyFile(sTmp, sLocalFile) Then
                 RaiseEvent eErrorMessage(Path.GetFileName(sLocalFile) & ":" & "CopyFail")
+                DeleteFile(sTmp)
                 Return False
             End If
             DeleteFile(sTmp)
@@ -261,6 +265,7 @@ Public Class pelritoFTP
                 _client.DeleteFile(sRemoteFile)
             End If
         Catch ex As Exception
+            DeleteFile(sTmp)
             ShowError("1-" & ex.Message)
             RaiseEvent eErrorMessage("GetErr:" & Path.GetFileName(sRemoteFile))
             Return False

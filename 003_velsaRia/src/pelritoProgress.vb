@@ -29,11 +29,16 @@ Public Class pelritoProgress
             panelProgress.Height = Me.Height
             panelProgress.Width = 0
             _bUseImages = False
+            panelProgress.Visible = True
+            picEmpty.Visible = False
+            picFull.Visible = False
         Else
             _bUseImages = True
             panelProgress.Visible = False
             picEmpty.Location = panelProgress.Location
             picFull.Location = panelProgress.Location
+            If picEmpty.Image IsNot Nothing Then picEmpty.Image.Dispose()
+            If picFull.Image IsNot Nothing Then picFull.Image.Dispose()
             picEmpty.Image = New System.Drawing.Bitmap(sEmpty)
             picFull.Image = New System.Drawing.Bitmap(sFull)
             picEmpty.Visible = True

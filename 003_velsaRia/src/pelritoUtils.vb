@@ -276,8 +276,8 @@ Public Class pelritoUtils
     End Function
     '--- Windows Low Res Support
     
+    Private Shared iPixFactor As Integer = 1
     Public Shared Function PixFactor(Optional ByVal Setfactor As Integer = 0) As Integer
-        Dim iPixFactor As Integer = 1
 
         If Setfactor > 0 Then
             iPixFactor = Setfactor
@@ -342,7 +342,7 @@ Public Class pelritoUtils
                 Private Shared Function WCE_PlaySound _
                         (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.VBByRefStr)> ByRef szSound As String, ByVal hMod As IntPtr, ByVal flags As Integer) As Integer
     End Function
-    Private Declare Function W32_PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As Long, ByVal iSuspend As Long) As Long
+    Private Declare Function W32_PlaySound Lib "winmm.dll" Alias "PlaySoundA" (ByVal lpszName As String, ByVal hModule As IntPtr, ByVal iSuspend As Integer) As Integer
 
     '  When set, play the sound identified by the pszSound parameter as a filename.
     Private Const SND_FILENAME = &H20000
@@ -558,7 +558,7 @@ Public Class pelritoUtils
         Try
             Dim s As String = getCSVField(iField, strline, delim)
             If s = "" Then Return 0
-            getCSVFieldN = Convert.ToDouble(s)
+            getCSVFieldN = Convert.ToDouble(s, Globalization.CultureInfo.InvariantCulture)
         Catch
             getCSVFieldN = 0
         End Try
@@ -729,7 +729,7 @@ Public Class pelritoUtils
 
         Dim iy As Integer = sJSON.IndexOf("""", ix + 1)
         If iy = -1 Then Return ""
-
+        If iy + 2 >= sJSON.Length Then Return ""
 
         Dim sRes As String = sJSON.Substring(iy + 2)
         Return sRes
@@ -771,7 +771,7 @@ Public Class pelritoUtils
 
         End If
 
-        If ix = -1 Then Return sJSON
+        If ix = -1 Then Return sJSON.Substring(1)
 
 
         iz = ix + sSrchName.Length()

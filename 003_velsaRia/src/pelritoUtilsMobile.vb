@@ -110,6 +110,7 @@ Public Class pelritoUtilsMobile
         sAutoStartNr = FindAppNumber(sAppName)
         If sAutoStartNr = "" Then Return False
         SetRegistry(True, "Software\Trimble\Home", "Button_user", sAutoStartNr)
+        Return True
     End Function
 
     Private Shared Sub SetupAutoStart(ByVal sInstallExtraPath As String)
@@ -168,6 +169,7 @@ Public Class pelritoUtilsMobile
 
         Dim sExtraSymbolsPath As String = sExtraPath & "\Symbols"
         If System.IO.Directory.Exists(sExtraSymbolsPath) Then
+            System.IO.Directory.CreateDirectory(pelritoUtils.GetMyDaldarixFolder & "\Forms\Symbols")
             Dim sFilesTemplate() As String = System.IO.Directory.GetFiles(sExtraSymbolsPath, "*.BMP")
             For Each sFileFullSource In sFilesTemplate
                 CopyIfMissing(System.IO.Path.GetFileName(sFileFullSource), sExtraSymbolsPath, pelritoUtils.GetMyDaldarixFolder & "\Forms\Symbols")

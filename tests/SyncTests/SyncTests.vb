@@ -99,6 +99,18 @@ Public Class SyncTests
     End Sub
 
     <Fact>
+    Public Sub AnAssignmentThatFailsToConvertRetries()
+        FreshConfig(_servers.Config())
+        _servers.Put("Bob/Bad_burialrecords.CSV", "PlotID,Section,Row,Number,Surname,Forename,Age,Year,Notes,Type,Ref,Plot" & vbCrLf &
+                     "P1,A,1,2,Smith,John,80,2001,none,grave,R1,Plot1" & vbCrLf & "P1,A,1,2,Smithson,Janet" & vbCrLf)
+        Dim f = RunSync(60)
+        Assert.True(f.TimerAutoRetry.Enabled)
+        Assert.Equal(3, Stage(f))
+        f.TimerAutoRetry.Enabled = False
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub DownloadsAndUnpacksThePatchTheCompanyRequires()
         FreshConfig("UPDATEHOST:""127.0.0.1"",")
         File.WriteAllText(Path.Combine(Daldarix, "K-CompanyConfig.txt"), "VERSIONREQUIRED:""2.1.0"",")

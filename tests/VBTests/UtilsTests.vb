@@ -34,5 +34,21 @@ Public Class UtilsTests
         Assert.Equal("Job 1", pelritoUtils.ExtractJSONfield("NAME", updated))
         Assert.Equal("", pelritoUtils.ExtractJSONfield("STATUS", pelritoUtils.RemoveJSONfield("STATUS", json)))
         Assert.Equal({"NAME", "STATUS", "PHOTO"}, pelritoUtils.ExtractJSONFieldNames(json).ToArray())
+        Assert.Equal("STATUS:""Open""", pelritoUtils.ExtractJSONRemainingfields("NAME", "NAME:""Job 1"",STATUS:""Open"""))
+        Assert.Equal("", pelritoUtils.ExtractJSONRemainingfields("STATUS", "NAME:""Job 1"",STATUS:""Open"""))
+    End Sub
+
+    <Fact>
+    Public Sub InstallSymbolsAreCopiedIntoANewFormsSymbolsFolder()
+        FreshConfig()
+        Dim symbols = Path.Combine(AppDir, "install", "Symbols")
+        Directory.CreateDirectory(symbols)
+        File.WriteAllText(Path.Combine(symbols, "TREE.BMP"), "bmp")
+        Try
+            pelritoUtilsMobile.EnsurePostInstallationFilesInPlace()
+        Finally
+            Directory.Delete(symbols, True)
+        End Try
+        Assert.Equal("bmp", File.ReadAllText(Path.Combine(Daldarix, "Forms", "Symbols", "TREE.BMP")))
     End Sub
 End Class
