@@ -93,7 +93,10 @@ Public Class Form1
         QueueMessage("FAILED to complete a Lone Worker response at " + pelritoUtils.StandardDate(DateTime.Now(), True))
     End Sub
     Private Function CorrectPIN() As String
-        Return "1234"
+        ' LONEWORKERPIN in K-Config sets the PIN; without it the PIN is 1234.
+        Dim sPIN As String = pelritoUtils.GetConfigSetting("LONEWORKERPIN")
+        If sPIN = "" Then sPIN = "1234"
+        Return sPIN
     End Function
     Private Sub mySIP_eSIPcomplete(ByVal bAccepted As Boolean, ByVal sField As String, ByVal sNewValue As String, ByVal bAdvance As Boolean) Handles mySIP.eSIPcomplete
         Me.mySIP.Visible = False
@@ -114,8 +117,14 @@ Public Class Form1
                 pelritoUtils.SetConfigSetting("LONEWORKER", "On - Suspended")
                 Me.Close()
             Else
-                ' A wrong PIN at end leaves tracking running with fresh counters.
-                GoToSleep()
+                ' A wrong PIN at end leaves tracking running and its counters untouched; a check-in
+                ' that is already due is asked for again.
+                If _iTicktoReshow = -1 Then
+                    ShowLoneWorkerSIP()
+                Else
+                    Me.TopMost = False
+                    Me.Hide()
+                End If
             End If
         Else
             If sNewValue = CorrectPIN() Then ' checking worker

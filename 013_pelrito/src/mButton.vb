@@ -339,7 +339,8 @@ Public Class mButton
     Private Sub picBtn_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles picBtn.Paint
 
         If _bRequestSymbolPreview Then
-            RaiseEvent eRequestSymbolPreview(picBtn, _sCmd)
+            _bRequestSymbolPreview = False
+            RaiseEvent eRequestSymbolPreview(picBtn, _sCmd.Substring(9))
         End If
 
     End Sub

@@ -40,6 +40,14 @@ Public Class LoneWorkerTests
     End Sub
 
     <Fact>
+    Public Sub ThePinCanBeSetInKConfig()
+        Dim f = Open("LONEWORKERPIN:""4321"",")
+        Press(f.mySIP, "4321")
+        Assert.Equal("Active", pelritoUtils.GetConfigSetting("LONEWORKER"))
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub AWrongPinAtStartClosesWithoutTracking()
         Dim f = Open()
         Press(f.mySIP, "9999")
@@ -98,6 +106,19 @@ Public Class LoneWorkerTests
     End Sub
 
     <Fact>
+    Public Sub AWrongPinAtEndKeepsAnOverdueCheckInDue()
+        Dim f = Open("LONEWORKER:""Active"",")
+        Tick(f, 60)
+        File.WriteAllText(Path.Combine(Temp, "LoneWorker.txt"), "Disable")
+        Tick(f, 1)
+        Press(f.mySIP, "0000")
+        Assert.True(f.mySIP.Visible)
+        Tick(f, 5)
+        Assert.Contains("Bob FAILED to complete a Lone Worker response at ", QueuedMessages())
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub EndLinkHideAndClose()
         Dim f = Open("LONEWORKER:""Active"",")
         f.Show()
@@ -110,5 +131,20 @@ Public Class LoneWorkerTests
         Assert.False(f.Visible)
         Raise(f, "lnkClose_Click")
         Assert.True(f.IsDisposed)
+    End Sub
+End Class
+
+' 013's tiles: a record tile with no symbol image asks for a preview of its feature once.
+Public Class TileTests
+    <Fact>
+    Public Sub ARecordTileWithoutASymbolAsksForItsFeaturePreviewOnce()
+        Dim tile As New pelrito.mButton
+        Dim asked As New List(Of String)
+        AddHandler tile.eRequestSymbolPreview, Sub(ByRef pic As PictureBox, feature As String) asked.Add(feature)
+        tile.ConfigureButton(0, 0, 1, 1, "", "Tree", False, "DoRecord:Tree")
+        Dim paint As New PaintEventArgs(Graphics.FromImage(New Bitmap(1, 1)), Rectangle.Empty)
+        Raise(tile, "picBtn_Paint", paint)
+        Raise(tile, "picBtn_Paint", paint)
+        Assert.Equal({"Tree"}, asked.ToArray())
     End Sub
 End Class
