@@ -147,9 +147,9 @@ Public Class frmSendAlert
 
         ' Six decimals keep the position to about 0.1 m. z=12 sets the zoom and t=m the map view.
         sLink = "https://maps.google.com/maps?" _
-        & "q=" & Latitude.ToString("0.000000") _
+        & "q=" & Latitude.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) _
         & "," _
-        & Longitude.ToString("0.000000") _
+        & Longitude.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) _
         & "&z=12&t=m"
 
         Return sLink
@@ -203,8 +203,8 @@ Public Class frmSendAlert
             StartSendingEmail()
         ElseIf _iOKQuestionCount > 4 Then
 
-            If System.IO.File.Exists(pelritoUtils.GetTempFolder + "\FallAlert.SMS") Then
-                'SMS not sent
+            If System.IO.File.Exists(pelritoUtils.GetTempFolder + "\FallAlert.SMS") Or pelritoUtils.GetConfigSetting("LONEWORKERNUM") = "" Then
+                'SMS not sent (or, without a number, never written)
             Else
                 _bSMSSent = True
                 Me.lblSMSSent.Visible = True

@@ -19,8 +19,8 @@ Module modMain
                 & "&Device=" + pelritoUtils.GetConfigSetting("DEVICE") _
                 & "&User=" + pelritoUtils.GetConfigSetting("USERNAME") _
                 & "&GPSDateTime=" + pelritoUtils.StandardURLDate(Now) _
-                & "&Lat=" + Latitude.ToString("0.000000") _
-                & "&Lng=" + Longitude.ToString("0.000000")
+                & "&Lat=" + Latitude.ToString("0.000000", Globalization.CultureInfo.InvariantCulture) _
+                & "&Lng=" + Longitude.ToString("0.000000", Globalization.CultureInfo.InvariantCulture)
 
         Dim sEmail As String
         sEmail = pelritoUtils.GetConfigSetting("LONEWORKERRECIPIENT")

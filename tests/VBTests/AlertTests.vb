@@ -26,9 +26,16 @@ Public Class AlertTests
     <Fact>
     Public Sub TheThirdPressWithinAMinuteRaisesAHelpAlert()
         FreshConfig(Config)
-        Launch()
-        Launch()
-        Dim alert = Launch()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")   ' a decimal comma
+        Dim alert As frmSendAlert
+        Try
+            Launch()
+            Launch()
+            alert = Launch()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Assert.Equal("Cancel Request, I am OK", alert.lnkAreYouOK.Text)
         Assert.StartsWith("&msgId=999&Company=Acme&Device=D1&User=Bob&GPSDateTime=", File.ReadAllText(Marker("AlertRequest.mrk")))
         Assert.EndsWith("&Lat=51.500000&Lng=-0.120000", File.ReadAllText(Marker("AlertRequest.mrk")))
@@ -94,6 +101,22 @@ Public Class AlertTests
             Assert.Equal("Your Email/SMS request has been processed", alert.lblHelp.Text)
             alert.Close()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub WithoutALoneWorkerNumberNoSmsIsReportedSent()
+        FreshConfig("USERNAME:""Bob"",", "TRACKERSERVER:""http://127.0.0.1:1"",")   ' nothing listens there
+        Dim alert As New frmSendAlert
+        alert.Show()
+        alert.ShowHelpRequestMessage("&msgId=999")
+        alert.TimerOK.Enabled = False
+        For i = 1 To 5
+            Raise(alert, "TimerOK_Tick")
+        Next
+        alert.TimerRepeatSend.Enabled = False
+        Assert.Equal("No Number Setup", alert.lblSMSSent.Text)
+        Assert.Equal("Requesting Help...", alert.lblHelp.Text)
+        alert.Close()
     End Sub
 
     <Fact>
