@@ -394,6 +394,7 @@ namespace pelrito
             {
                 dE = dLng * 100000;
                 dN = dLat * 100000;
+                ret = true;
             }
 
             return ret;
@@ -438,6 +439,7 @@ namespace pelrito
             {
                 dLng = dE / 100000;
                 dLat = dN / 100000;
+                ret = true;
             }
 
             return ret;
@@ -465,6 +467,7 @@ namespace pelrito
                 else if(File.Exists(sCorrectionFile))
                 {
                     this._sCorrectionFile = sCorrectionFile;
+                    this._bOSTN15 = false;
                     this._iSystem = 1;
                     return true;
                 }

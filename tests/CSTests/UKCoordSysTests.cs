@@ -7,8 +7,8 @@ public class UKCoordSysTests
 {
     static void RoundTrip(UKCoordSys cs, double lat, double lng, double alt)
     {
-        cs.LatLngAltToENZ(lat, lng, alt, out double e, out double n, out double z);
-        cs.ENZToLatLngAlt(e, n, z, out double lat2, out double lng2, out double alt2);
+        Assert.True(cs.LatLngAltToENZ(lat, lng, alt, out double e, out double n, out double z));
+        Assert.True(cs.ENZToLatLngAlt(e, n, z, out double lat2, out double lng2, out double alt2));
         Assert.Equal(lat, lat2, 6);
         Assert.Equal(lng, lng2, 6);
         Assert.Equal(alt, alt2, 3);
