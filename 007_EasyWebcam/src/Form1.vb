@@ -149,6 +149,7 @@ Public Class Form1
 
         If System.IO.File.Exists(sJPG) = False Then
             MsgBox("Image Not Found:" & sJPG)
+            Exit Sub
         End If
 
         Dim sr As New StreamReader(sJPG)
@@ -315,6 +316,11 @@ Loop1:
                 sNewJPG = FindLastPhoto()
                 If sNewJPG = "" Then
                     MessageBox.Show("No new photos")
+                    ' The photos there now are taken as seen, and polling goes on for the next one.
+                    _iInitialJPGCount = iNewCount
+                    lblLoading.Visible = False
+                    Timer1.Enabled = True
+                    Exit Sub
                 End If
                 lblNew.Text = Path.GetFileNameWithoutExtension(sNewJPG)
 
@@ -384,7 +390,8 @@ Loop1:
 
     Private Sub picMini5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picMini5.Click
         LoadPictureBox(picLarge, picMini5.Tag)
-        _iLoadedPhotoNum = 5
+        ' From the fifth photo on, the last thumbnail shows the newest one.
+        _iLoadedPhotoNum = Math.Max(5, _iPhotoCount)
     End Sub
 
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click

@@ -60,6 +60,41 @@ Public Class WebcamTests
     End Sub
 
     <Fact>
+    Public Sub ACountThatRisesWithNoNewPhotoKeepsPolling()
+        Dim f = Open()
+        EndStarted("Yuma2Camera.exe")
+        Dim old = Path.Combine(Pictures, "OLD.JPG")
+        File.WriteAllText(old, "old")
+        File.SetCreationTime(old, New Date(2010, 1, 1))
+        File.SetLastWriteTime(old, New Date(2010, 1, 1))
+        AnswerDialogs(Sub() Raise(f, "Timer1_Tick"), "OK")   ' "No new photos"
+        Assert.True(f.Timer1.Enabled)
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub TheLastThumbnailDiscardsTheNewestOfSixAndAMissingOneIsNotOpened()
+        Dim f = Open()
+        EndStarted("Yuma2Camera.exe")
+        For n = 1 To 6
+            Using b As New Bitmap(8, 8)
+                b.SetPixel(0, 0, Color.FromArgb(n, 0, 0))
+                b.Save(Preview(n), Imaging.ImageFormat.Jpeg)
+            End Using
+        Next
+        f.GetType().GetField("_iPhotoCount", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(f, 6)
+        f.GetType().GetMethod("LoadImages", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, Nothing)
+        Dim fifth = File.ReadAllBytes(Preview(5))
+        Raise(f, "picMini5_Click")
+        Key(f, Keys.F2)                          ' discard the sixth, shown in the last thumbnail
+        Assert.Equal(fifth, File.ReadAllBytes(Preview(5)))
+        Assert.False(File.Exists(Preview(6)))
+        File.Delete(Preview(2))
+        AnswerDialogs(Sub() Raise(f, "picMini2_Click"), "OK")   ' "Image Not Found"
+        f.Close()
+    End Sub
+
+    <Fact>
     Public Sub TheNewestPhotoIsTakenOnceItStopsGrowing()
         Dim f = Open()
         EndStarted("Yuma2Camera.exe")
