@@ -145,6 +145,15 @@ Public Class SketchTests
     End Sub
 
     <Fact>
+    Public Sub TheCentralNorthingIsThePolygonsCentreOrThePoint()
+        Dim polygon = "POLYGON((0 0,6 0,6 3,0 0))"
+        Dim pts As New List(Of pelrito.pelritoMaths.dPT3d)
+        pelrito.pelritoMaths.WKTtoPTS(polygon, pts)
+        Assert.Equal(pelrito.pelritoMaths.PolyCentre(pts).Y.ToString("0.000"), pelrito.pelritoMaths.CalulateGeometryField("CentralNorthing", polygon, ""))
+        Assert.Equal("2.000", pelrito.pelritoMaths.CalulateGeometryField("CentralNorthing", "POINT(1 2 3)", ""))
+    End Sub
+
+    <Fact>
     Public Sub ASecondInstanceClosesAndLeavesTheFirstOnesLock()
         FreshConfig()
         Dim lock = Path.Combine(Temp, "SketchProcess.txt")

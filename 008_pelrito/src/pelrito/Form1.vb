@@ -87,7 +87,9 @@ Public Class Form1
     ''' point, so a run of moves joins into one stroke.
     ''' </summary>
     Private Sub AddLine(ByVal eX As Integer, ByVal eY As Integer)
-        _gBuffer.DrawLine(New Pen(_colDrawColor, _iPenWid), _pixDown.X, _pixDown.Y, eX, eY)
+        Using myPen As New Pen(_colDrawColor, _iPenWid)
+            _gBuffer.DrawLine(myPen, _pixDown.X, _pixDown.Y, eX, eY)
+        End Using
         _pixDown.X = eX
         _pixDown.Y = eY
         _bLineSketched = True
@@ -264,8 +266,11 @@ Public Class Form1
     End Sub
     Private Sub LoadImage(ByRef bmp As Bitmap, ByVal sFile As String)
         If pelritoUtils.isPC Then
+            ' The picture is copied, as a bitmap needs its stream for as long as it is used.
             Dim objreader As New System.IO.StreamReader(sFile)
-            bmp = New Bitmap(objreader.BaseStream)
+            Using bmpFile As New Bitmap(objreader.BaseStream)
+                bmp = New Bitmap(bmpFile)
+            End Using
             objreader.Close()
         Else
             bmp = New Bitmap(sFile)
@@ -307,7 +312,7 @@ Public Class Form1
     ''' page is rebuilt from white, or from the original picture.
     ''' </summary>
     Private Sub CreateNewBitmapBuffer()
-        If Not _bmp Is Nothing Then _bmp = Nothing
+        If Not _bmp Is Nothing Then _bmp.Dispose()
 
 
         _bmp = New Bitmap(picSketch.Width, picSketch.Height)

@@ -602,49 +602,49 @@ Public Class pelritoMaths
             Return ""
         End If
 
-        Dim sr As New System.IO.StreamReader(sJFL)
-        While True
+        Using sr As New System.IO.StreamReader(sJFL)
+            While True
 
-            Dim sLine As String = sr.ReadLine()
+                Dim sLine As String = sr.ReadLine()
 
-            If sLine Is Nothing Then
-                Exit While
-            End If
+                If sLine Is Nothing Then
+                    Exit While
+                End If
 
-            Dim sExtent As String = pelritoUtils.ExtractJSONfield("_EXTENTS", sLine)
-            Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
+                Dim sExtent As String = pelritoUtils.ExtractJSONfield("_EXTENTS", sLine)
+                Dim sGEOM As String = pelritoUtils.ExtractJSONfield("_GEOM", sLine)
 
-            Dim bShouldTestInThis As Boolean = False
-            If Not (sExtent = "") Then
-                ' Extents are stored as a RECTANGLE of two corners. Renaming it lets WKTtoPTS read
-                ' it, with the first corner taken as the minimum and the last as the maximum.
-                sExtent = sExtent.Replace("RECTANGLE", "LINESTRING")
-                Dim dpts As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(sExtent, dpts)
-                ' Comparisons are strict, so a point exactly on the extent edge is skipped.
-                If dPT.X > dpts.First.X And dPT.X < dpts.Last.X Then
-                    If dPT.Y > dpts.First.Y And dPT.Y < dpts.Last.Y Then
-                        'its inside the extent
-                        bShouldTestInThis = True
+                Dim bShouldTestInThis As Boolean = False
+                If Not (sExtent = "") Then
+                    ' Extents are stored as a RECTANGLE of two corners. Renaming it lets WKTtoPTS read
+                    ' it, with the first corner taken as the minimum and the last as the maximum.
+                    sExtent = sExtent.Replace("RECTANGLE", "LINESTRING")
+                    Dim dpts As New List(Of pelritoMaths.dPT3d)
+                    WKTtoPTS(sExtent, dpts)
+                    ' Comparisons are strict, so a point exactly on the extent edge is skipped.
+                    If dPT.X > dpts.First.X And dPT.X < dpts.Last.X Then
+                        If dPT.Y > dpts.First.Y And dPT.Y < dpts.Last.Y Then
+                            'its inside the extent
+                            bShouldTestInThis = True
+                        End If
+                    End If
+                ElseIf sGEOM.StartsWith("POLY") Then
+                    ' Without extents only polygon records are tested. With extents the geometry type
+                    ' is not checked.
+                    bShouldTestInThis = True
+                End If
+
+
+                If bShouldTestInThis Then
+                    Dim pts As New List(Of pelritoMaths.dPT3d)
+                    WKTtoPTS(sGEOM, pts)
+                    If PointInActualPolygon(dPT, pts) Then
+                        ' The whole matching record line is returned, one per line.
+                        sMatches += sLine & System.Environment.NewLine
                     End If
                 End If
-            ElseIf sGEOM.StartsWith("POLY") Then
-                ' Without extents only polygon records are tested. With extents the geometry type
-                ' is not checked.
-                bShouldTestInThis = True
-            End If
-
-
-            If bShouldTestInThis Then
-                Dim pts As New List(Of pelritoMaths.dPT3d)
-                WKTtoPTS(sGEOM, pts)
-                If PointInActualPolygon(dPT, pts) Then
-                    ' The whole matching record line is returned, one per line.
-                    sMatches += sLine & System.Environment.NewLine
-                End If
-            End If
-        End While
-        sr.Close()
+            End While
+        End Using
         Return sMatches
     End Function
 
@@ -948,7 +948,7 @@ Public Class pelritoMaths
         Dim bIsPoly As Boolean = False
         ' For point geometry any easting or northing field among these becomes the point's own
         ' coordinate. Field names matching no case return sCurrentValue unchanged.
-        If sFieldName.Contains("Start") Or sFieldName.Contains("End") Or sFieldName.Contains("CentralEasting") Or sFieldName.Contains("Extent 1") Or sFieldName.Contains("Extent 2") Or sFieldName.Contains("Centroid") Then
+        If sFieldName.Contains("Start") Or sFieldName.Contains("End") Or sFieldName.Contains("CentralEasting") Or sFieldName.Contains("CentralNorthing") Or sFieldName.Contains("Extent 1") Or sFieldName.Contains("Extent 2") Or sFieldName.Contains("Centroid") Then
             If sGEOM.Contains("POLYGON") Or sGEOM.Contains("LINESTRING") Then
                 If sGEOM.Contains("POLYGON") Then
                     bIsPoly = True
