@@ -218,6 +218,7 @@ namespace obraNex {
 			_sendObject = null;
 			_sendString = null;
 			_worker = null;
+			_canceled = false;
 		}
 
 		internal void WorkerDownloadFile() {
@@ -236,10 +237,12 @@ namespace obraNex {
 								using (BinaryWriter writer = new BinaryWriter(writerStream)) {
 									byte[] buf = new byte[4096];
 									int noOfBytesRead;
+									long received = 0;
 									while ((_canceled == false) && (noOfBytesRead = reader.Read(buf, 0, buf.Length)) > 0) {
 										writer.Write(buf, 0, noOfBytesRead);
+										received += noOfBytesRead;
 										if (DownloadProgressChanged != null) {
-											DownloadProgressChanged(this, new DownloadProgressChangedEventArgs(readerStream.Position, n));
+											DownloadProgressChanged(this, new DownloadProgressChangedEventArgs(received, n));
 										}
                                     }
                                 }
@@ -306,10 +309,12 @@ namespace obraNex {
 							using (StreamReader tReader = new StreamReader(readerStream, enc)) {
 								char[] buf = new char[4096];
 								int noOfBytesRead;
+								long received = 0;
 								while ((_canceled == false) && (noOfBytesRead = tReader.Read(buf, 0, 4096)) > 0) {
 									_stringBuilder.Append(new String(buf, 0, noOfBytesRead));
+									received += enc.GetByteCount(buf, 0, noOfBytesRead);
 									if (DownloadProgressChanged != null) {
-										DownloadProgressChanged(this, new DownloadProgressChangedEventArgs(readerStream.Position, n));
+										DownloadProgressChanged(this, new DownloadProgressChangedEventArgs(received, n));
 									}
                                 }
                             }
@@ -357,8 +362,7 @@ namespace obraNex {
 					HttpWebResponse response = (HttpWebResponse)request.GetResponse();
 					using (Stream readerStream = response.GetResponseStream()) {
 						using (BinaryReader reader = new BinaryReader(readerStream)) {
-							_response = new byte[response.ContentLength];
-							reader.Read(_response, 0, (int)response.ContentLength);
+							_response = ReadToEnd(reader);
 						}
 					}
 				} catch (Exception e) {
@@ -395,8 +399,7 @@ namespace obraNex {
 					HttpWebResponse response = (HttpWebResponse)request.GetResponse();
 					using (Stream readerStream = response.GetResponseStream()) {
 						using (BinaryReader reader = new BinaryReader(readerStream)) {
-							_response = new byte[response.ContentLength];
-							reader.Read(_response, 0, (int)response.ContentLength);
+							_response = ReadToEnd(reader);
 						}
 					}
 				} catch (Exception e) {
@@ -418,7 +421,7 @@ namespace obraNex {
 					request.AllowWriteStreamBuffering = true;
 					using (Stream readerStream = request.GetRequestStream()) {
 						using (MemoryStream ms = new MemoryStream()) {
-							TextWriter tw = new StreamWriter(ms, System.Text.Encoding.ASCII);
+							TextWriter tw = new StreamWriter(ms, new UTF8Encoding(false));
 							tw.Write(_sendString);
 							tw.Flush();
 							long n = ms.Length;
@@ -440,8 +443,7 @@ namespace obraNex {
 					HttpWebResponse response = (HttpWebResponse)request.GetResponse();
 					using (Stream readerStream = response.GetResponseStream()) {
 						using (BinaryReader reader = new BinaryReader(readerStream)) {
-							_response = new byte[response.ContentLength];
-							reader.Read(_response, 0, (int)response.ContentLength);
+							_response = ReadToEnd(reader);
 						}
 					}
 				} catch (Exception e) {
@@ -456,6 +458,16 @@ namespace obraNex {
 			}
 		}
 
+
+		/// <summary>
+		/// The whole response, however long and in however many packets it comes.
+		/// </summary>
+		static byte[] ReadToEnd(BinaryReader reader) {
+			using (MemoryStream ms = new MemoryStream()) {
+				reader.BaseStream.CopyTo(ms);
+				return ms.ToArray();
+			}
+		}
 
 		/// <summary>
 		/// Get the MIME content type of a binary file.
