@@ -52,7 +52,7 @@ namespace pelrito
 		public static string getAppPath()
 		{
 			string s = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetModules()[0].FullyQualifiedName);
-			s = s.Trim(new char[] { '\\' });
+			s = s.TrimEnd(new char[] { '\\' });
 			return s;
 		}
 		public static string ReadCompleteFile(string sFile)
@@ -269,9 +269,11 @@ namespace pelrito
 				startInfo.WorkingDirectory = Path.GetDirectoryName(strEXE);
 				try
 				{
-					Process P1 = System.Diagnostics.Process.Start(startInfo);
-					if (bWait)
-					{ P1.WaitForExit(); }	
+					using (Process P1 = System.Diagnostics.Process.Start(startInfo))
+					{
+						if (bWait)
+						{ P1.WaitForExit(); }
+					}
 					
 				}
 				catch (Exception)
@@ -349,7 +351,7 @@ namespace pelrito
 			string sRet = d.ToString("dd/MM/yyyy");
 			if (bWithTime)
 			{
-				sRet += d.ToString("HH:mm:ss");
+				sRet += d.ToString(" HH:mm:ss");
 			}
 			return sRet;
 		}

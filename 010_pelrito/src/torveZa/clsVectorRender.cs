@@ -81,7 +81,7 @@ namespace torveZa
                 case 10: return Color.FromArgb(128 , 0, 128);
                 case 11: return Color.FromArgb(255 , 255, 0);
                 case 12: return Color.FromArgb(32 , 32, 32);
-                case 13: return Color.FromArgb(0x0080FF);
+                case 13: return Color.FromArgb( 0 , 128, 255);
                 case 14: return Color.FromArgb(128 , 128, 128);
                 default: return Color.FromArgb(128,128,128);
             }
@@ -174,7 +174,7 @@ namespace torveZa
                 do
                 {
                     pmpBAG bag = new pmpBAG(brMap);
-                    if (bag.filename.Length == 0) { return ""; }
+                    if (bag.filename.Length == 0) { brMap.Close(); return ""; }
                     if (bag.filename == sMMfile) 
                     { 
                         bFound = true;
@@ -199,6 +199,7 @@ namespace torveZa
                 {
                     File.Copy(sLooseFile, sTempFile);
                 }
+                else { return ""; }
             }
           
             return sTempFile;
@@ -511,8 +512,6 @@ namespace torveZa
                         {
                             bSuppressLine = true;
                         }
-                        bSuppressFill = false;
-                        bSuppressArea = false;
                       
                         // Run through the polygon points count.
                         for (int iCasingCount = 0; iCasingCount < mmAreaHead.PolygonCnt; iCasingCount++)
@@ -559,6 +558,7 @@ namespace torveZa
                                             }
                                             iPoints += sVerWord;
                                         }
+                                        br2.Close();
                                     }
                                     else { bSuppressArea = true; }
                                 }
@@ -988,6 +988,7 @@ namespace torveZa
         void DrawIndividualMasterMapTextFile(Graphics g, string sMMfile, dPoint winMin, dPoint winMax,bool bRealOS )
         {
             // mmEntityType == 3 - Text - 20 byte header with text. 
+            FileStream fileStr = null;
             try
             {
                 if (_bOptimiseLargeScaleMaps || bRealOS)
@@ -995,7 +996,7 @@ namespace torveZa
                     if (_dScale > 1) { return;}
                 }
                 // read it forwards to read the header ok. 
-                FileStream fileStr = new FileStream(sMMfile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite); ;
+                fileStr = new FileStream(sMMfile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite); ;
                 BinaryReader br = new BinaryReader(fileStr);
                 mmFileHeader mmFileHead = new mmFileHeader(br);
                 do
@@ -1044,6 +1045,10 @@ namespace torveZa
             catch
             {
                 // dodgy extraction or even the actual file only got transferred partially before stopping.
+            }
+            finally
+            {
+                if (fileStr != null) { fileStr.Close(); }
             }
         }
 
@@ -1234,6 +1239,7 @@ namespace torveZa
                                             {
                                                 // Rather than spawn thread try simple recursive call ...
                                                 DrawVectorOverlay(bmp,childGRPFile,dX,dY,dScale,false);
+                                                LoadOverlayStyles(sGRP);   // the child loaded its own styles
                                                 // And its' sub components ....
                                             }
                                         }
