@@ -97,8 +97,12 @@ Public Class Form1
             If SMS.SendMessage(txtPhoneNumber.Text, txtMessage.Text) Then ' sends when compact!
                 Button1.Text = "Sent OK"
                 ' Only a successful send removes the file. A failed or erroring file stays queued
-                ' and is tried again on the next TimerStart tick, 3000 ms later.
-                DeleteFile(sSMSFileName)
+                ' and is tried again on the next TimerStart tick, 3000 ms later. A sent file that
+                ' cannot be removed stops the queue, so that it is not sent again.
+                If Not DeleteFile(sSMSFileName) Then
+                    Button1.Text = "Sent, not removed"
+                    Return
+                End If
 
             Else
                 Button1.Text = "Send Failed: retry?"

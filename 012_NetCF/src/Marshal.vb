@@ -49,10 +49,10 @@ Public NotInheritable Class Marshal
     End Function
 
     Public Shared Sub FreeHLocal(ByVal hlocal As IntPtr)
-        If hlocal.ToInt32() <> 0 Then
+        If hlocal <> IntPtr.Zero Then
             ' LocalFree returns zero on success and the handle on failure, so a nonzero result is
             ' raised with the last Win32 error. A zero handle is skipped.
-            If WinApi.LocalFree(hlocal).ToInt32() <> 0 Then
+            If WinApi.LocalFree(hlocal) <> IntPtr.Zero Then
                 Throw New Win32Exception(System.Runtime.InteropServices.Marshal.GetLastWin32Error())
             Else
                 hlocal = IntPtr.Zero

@@ -50,6 +50,7 @@ Public Class SMS
     Private Shared SMS_MODE_SEND As Long = 2  ' open the message store as a sender 
     Private Shared SMS_OPTION_DELIVERY_NONE As Long = 0 'message is to be sent, but no confirmation is required
     Private Shared SMS_OPTION_DELIVERY_NO_RETRY As Long = 1 'Inhibit the provider's default retry mechanism.
+    Private Const SMS_MAX_ADDRESS_LENGTH As Integer = 256 ' wide characters in an SMS_ADDRESS's address field
     Private Shared PS_MESSAGE_OPTION_NONE As Long = 0  'no message options could be specified with the function call SmsGetSMSProviderData and used as the value dwMessageSpecOptions in the TEXT_PROVIDER_SPECIFIC_DATA   
 
     ''' <summary>
@@ -112,9 +113,9 @@ Public Class SMS
             ' prepare address string from  phone number
             Dim AddressType As Byte() = System.BitConverter.GetBytes(0)
             Dim PhoneAddress As Byte() = System.Text.Encoding.Unicode.GetBytes(sPhoneNumber)
-            ' The upper bound equals the sum, so the array gets one extra zero byte. A 7-digit
-            ' number gives 4 + 14 + 1 = 19 bytes.
-            Dim byDestinationAddress(AddressType.Length + PhoneAddress.Length) As Byte
+            ' The whole SMS_ADDRESS: the 4-byte type and a zero-filled field of 256 wide characters,
+            ' 516 bytes in all.
+            Dim byDestinationAddress(AddressType.Length + SMS_MAX_ADDRESS_LENGTH * 2 - 1) As Byte
             Array.Copy(AddressType, 0, byDestinationAddress, 0, AddressType.Length)
             Array.Copy(PhoneAddress, 0, byDestinationAddress, AddressType.Length, PhoneAddress.Length)
 
@@ -146,6 +147,8 @@ Public Class SMS
         Try
             ' Runs even when SmsOpen failed, in which case smshHandle may still be zero.
             result = SmsClose(smshHandle)
+            Marshal.FreeHLocal(hAddress)
+            Marshal.FreeHLocal(hText)
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show(ex.Message)
         End Try
