@@ -427,7 +427,7 @@ namespace AWCLibrary
 
         public static KEYPAD_TYPE BuiltInKeypadStyle()
         {
-            KEYPAD_TYPE nStyle = KEYPAD_TYPE.R3_KEYPAD_ABCD_TYPE_0;
+            KEYPAD_TYPE nStyle = KEYPAD_TYPE.UNKNOWN;
 
             try
             {
