@@ -79,7 +79,7 @@ Public Class Form1
         Dim Obj As Reflection.Module = Reflection.Assembly.GetExecutingAssembly().GetModules()(0)
         Dim sAppPaths As String
         sAppPaths = System.IO.Path.GetDirectoryName(Obj.FullyQualifiedName)
-        sAppPaths.Trim("\"c)
+        sAppPaths = sAppPaths.TrimEnd("\"c)
         Return sAppPaths
     End Function
 
