@@ -112,7 +112,7 @@ Public Class Form1
         Dim sPostString As String
         Dim sCompany As String = pelritoUtils.GetConfigSetting("COMPANY")
         Dim sUser As String = pelritoUtils.GetConfigSetting("USERNAME")
-        sPostString = "sCompany=" & sCompany & "&sUser=" & sUser
+        sPostString = "sCompany=" & Uri.EscapeDataString(sCompany) & "&sUser=" & Uri.EscapeDataString(sUser)
         lblMsgCheck.Text = "C:" & DateTime.Now.Second
         _myTracker.PostURL("/Tracker/kmobileCheckForMsgs?" & sPostString)
     End Sub
