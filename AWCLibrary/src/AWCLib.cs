@@ -140,7 +140,7 @@ namespace AWCLibrary
 
         public static uint GetProductOSRevision()
         {
-            uint uiRevision = (uint)0;
+            uint uiRevision = 0;
 
             try
             {
@@ -153,7 +153,7 @@ namespace AWCLibrary
 
         public static void GetProductOSRevision(out string revision)
         {
-            uint value = (uint)0;
+            uint value = 0;
 
             try
             {
@@ -173,7 +173,7 @@ namespace AWCLibrary
 
         public static uint GetProductOSBuild()
         {
-            uint uiBuild = (uint)0;
+            uint uiBuild = 0;
 
             try
             {
@@ -186,7 +186,7 @@ namespace AWCLibrary
 
         public static uint GetCPUSpeed()
         {
-            uint uiSpeed = (uint)0;
+            uint uiSpeed = 0;
 
             try
             {
@@ -199,7 +199,7 @@ namespace AWCLibrary
 
         public static uint GetMemorySize()
         {
-            uint uiSizeKB = (uint)0;
+            uint uiSizeKB = 0;
 
             try
             {
@@ -213,7 +213,7 @@ namespace AWCLibrary
 
         public static void GetProcessorRevision(out uint revision)
         {
-            uint uiRevision = (uint)0;
+            uint uiRevision = 0;
 
             try
             {
@@ -247,7 +247,7 @@ namespace AWCLibrary
 
         public static uint GetFlashSize()
         {
-            uint uiSizeKB = (uint)0;
+            uint uiSizeKB = 0;
 
             try
             {
@@ -297,19 +297,19 @@ namespace AWCLibrary
         public static bool BuiltInXbayInfo(out XBAY_TYPE nType, out string strName)
         {
             StringBuilder sb = new StringBuilder(32);
-            uint nSize = 32, nAwTpe = 0;
+            uint nSize = 32, nXbayType = 0;
             strName = "";
             nType = XBAY_TYPE.XBAY_TYPE_NONE;
             bool bRet = false;
             try
             {
-                bRet = AWCDll.BuiltInXbayInfo(out nAwTpe, sb, ref nSize);
+                bRet = AWCDll.BuiltInXbayInfo(out nXbayType, sb, ref nSize);
             }
             catch { }
             if (bRet)
             {
                 strName = sb.ToString();
-                nType = (XBAY_TYPE)nAwTpe;
+                nType = (XBAY_TYPE)nXbayType;
             }
 
             return bRet;
@@ -495,7 +495,7 @@ namespace AWCLibrary
 
         public static uint BuiltInRFIDType()
         {
-            uint uiRet = (uint)0;
+            uint uiRet = 0;
 
             try
             {
@@ -518,7 +518,7 @@ namespace AWCLibrary
 
         public static uint BuiltInScannerType()
         {
-            uint uiRet = (uint)0;
+            uint uiRet = 0;
 
             try
             {
@@ -530,7 +530,7 @@ namespace AWCLibrary
 
         public static uint BuiltInGPSType()
         {
-            uint uiRet = (uint)0;
+            uint uiRet = 0;
 
             try
             {
@@ -566,7 +566,7 @@ namespace AWCLibrary
 
         public static uint GetEMMCSize()
         {
-            uint uiSizeKB = (uint)0;
+            uint uiSizeKB = 0;
 
             try
             {
