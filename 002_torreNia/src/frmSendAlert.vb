@@ -1,5 +1,5 @@
 Imports obraNex
-Imports kmtutils
+Imports velsaRia
 ''' <summary>
 ''' Prompt for a help request or a detected fall. TimerOK escalates after three unanswered ticks,
 ''' and TimerRepeatSend then reposts the alert until the tracker acknowledges it.

@@ -1,4 +1,4 @@
-Imports kmtutils
+Imports velsaRia
 Imports System.IO
 ''' <summary>
 ''' Runs once per launch, and state between launches lives only in marker files in the temp folder.
