@@ -40,7 +40,7 @@ Public Class frmSync
         End Try
     End Sub
 
-    Private Function ENtoLatLngTo(ptENZ As pelritoMaths.dPT3d, ByRef dLat As Double, ByRef dLng As Double, ByRef dAlt As Double) As Boolean
+    Private Function ENtoLatLng(ptENZ As pelritoMaths.dPT3d, ByRef dLat As Double, ByRef dLng As Double, ByRef dAlt As Double) As Boolean
         If _CoordTransformer Is Nothing Then
             Beep()
             _CoordTransformer = New PFTCoordinateTransformer.CoordinateTransformer
@@ -51,7 +51,6 @@ Public Class frmSync
 
         Try
             ' Transform to Lat/Lon coords
-            Dim result As New pelritoMaths.dPT3d
             _CoordTransformer.TransformToWGS84(ptENZ.X, ptENZ.Y, ptENZ.Z, dLat, dLng, dAlt)
         Catch
             Return False
@@ -987,20 +986,20 @@ Public Class frmSync
         Dim sFields() As String = sHeader.Split(",")
         Dim bUpCaseClass As Boolean = True
         Dim sGeom As String = pelritoUtils.ExtractJSONfield("_GEOM", sJSON)
-        Dim ANN As New pelritoMaths.dPT3d(0, 0, 0)
+        Dim enz As New pelritoMaths.dPT3d(0, 0, 0)
         Dim ll As New pelritoMaths.dPT3d(0, 0, 0)
-        If sGeom.StartsWith("POINT") Then ANN = pelritoMaths.WKTtoPT(sGeom)
-        If _bExportLatLng Then ENtoLatLngTo(ANN, ll.Y, ll.X, ll.Z)
+        If sGeom.StartsWith("POINT") Then enz = pelritoMaths.WKTtoPT(sGeom)
+        If _bExportLatLng Then ENtoLatLng(enz, ll.Y, ll.X, ll.Z)
         For Each sField As String In sFields
             Dim sVal As String = pelritoUtils.ExtractJSONfield(sField, sJSON)
             If sField = "E" Then
-                sLine &= ANN.X.ToString("0.000") & ","
+                sLine &= enz.X.ToString("0.000") & ","
             Else
                 If sField = "N" Then
-                    sLine &= ANN.Y.ToString("0.000") & ","
+                    sLine &= enz.Y.ToString("0.000") & ","
                 Else
                     If sField = "Z" Then
-                        sLine &= ANN.Z.ToString("0.000") & ","
+                        sLine &= enz.Z.ToString("0.000") & ","
                     Else
                         If sField = "Lat" Then
                             sLine &= ll.Y.ToString("0.00000000") & ","
@@ -1405,12 +1404,12 @@ Public Class frmSync
         Next
         For ix As Integer = 1 To 10 'cycle through all possible zoom levels in overlay
             sSearchLevel = "LEVEL" & ix
-            Dim sLevelBitStreamer As String = pelritoUtils.GetSetting(sSearchLevel, sOverlay, -1)
+            Dim sLevelMaps As String = pelritoUtils.GetSetting(sSearchLevel, sOverlay, -1)
             Dim bInPlace As Boolean = False
             If listSearchLevels.Contains(ix.ToString) Then
                 bInPlace = True
             End If
-            Dim sMapList As List(Of String) = sLevelBitStreamer.Split(",").ToList
+            Dim sMapList As List(Of String) = sLevelMaps.Split(",").ToList
             sMapList.Remove(sMapName)
             If bInPlace Then
                 sMapList.Insert(0, sMapName)

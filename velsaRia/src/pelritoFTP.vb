@@ -45,21 +45,21 @@ Public Class pelritoFTP
             _client.Passive = False
         End If
 
-        Dim step1 As Integer = 0
+        Dim iStep As Integer = 0
         Try
             If bConnect Then
                 RaiseEvent eProgressMessage("Connecting to cloud...")
                 pauseForSecs(1)
-                step1 = 1
+                iStep = 1
                 _client.Connect(_sHostname, _iPort)
 
                 RaiseEvent eProgressMessage("Checking Credentials...")
                 pauseForSecs(1)
-                step1 = 2
+                iStep = 2
                 _client.Login(_sUser, _sPassword)
                 RaiseEvent eProgressMessage("Credentials OK")
                 pauseForSecs(1)
-                step1 = 3
+                iStep = 3
                 _client.Encoding = Encoding.UTF8
                 _client.SetTransferType(FtpTransferType.Binary)
                 Return True
@@ -70,17 +70,17 @@ Public Class pelritoFTP
                 Return False
             End If
         Catch ex As Exception
-            If step1 = 1 Then
+            If iStep = 1 Then
                 RaiseEvent eErrorMessage("Server unreachable")
                 pauseForSecs(2)
                 RaiseEvent eErrorMessage(ex.Message)
                 pauseForSecs(1)
-            ElseIf step1 = 2 Then
+            ElseIf iStep = 2 Then
                 RaiseEvent eErrorMessage("Company Login Failed")
                 _client.Disconnect()
                 pauseForSecs(1)
             Else
-                RaiseEvent eErrorMessage("Cerr:" & step1 & " " & _sHostname)
+                RaiseEvent eErrorMessage("Cerr:" & iStep & " " & _sHostname)
                 pauseForSecs(1)
             End If
 
