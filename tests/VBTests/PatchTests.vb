@@ -12,9 +12,9 @@ Public Class PatchTests
         Raise(f, "Timer1_Tick")
         Dim copied = Path.Combine(AppDir, "patchtest", "new.txt")
         Assert.Equal("v2.1.0", File.ReadAllText(copied))
-        Assert.True(f.btnCompete.Visible)
+        Assert.True(f.btnComplete.Visible)
         Directory.Delete(Path.GetDirectoryName(copied), True)
-        Raise(f, "btnCompete_Click")
+        Raise(f, "btnComplete_Click")
         Assert.Contains("k-Mobile.exe", Started("k-Mobile.exe"))
         Assert.True(f.IsDisposed)
     End Sub

@@ -20,7 +20,7 @@ Partial Class frmMain
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.lblProgress = New System.Windows.Forms.Label
-        Me.btnCompete = New System.Windows.Forms.Button
+        Me.btnComplete = New System.Windows.Forms.Button
         Me.Timer1 = New System.Windows.Forms.Timer
         Me.lblFile = New System.Windows.Forms.Label
         Me.SuspendLayout()
@@ -34,16 +34,16 @@ Partial Class frmMain
         Me.lblProgress.Size = New System.Drawing.Size(188, 28)
         Me.lblProgress.Text = "Installing update...."
         '
-        'btnCompete
+        'btnComplete
         '
-        Me.btnCompete.BackColor = System.Drawing.Color.White
-        Me.btnCompete.Font = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
-        Me.btnCompete.Location = New System.Drawing.Point(23, 208)
-        Me.btnCompete.Name = "btnCompete"
-        Me.btnCompete.Size = New System.Drawing.Size(188, 56)
-        Me.btnCompete.TabIndex = 1
-        Me.btnCompete.Text = "Update Complete"
-        Me.btnCompete.Visible = False
+        Me.btnComplete.BackColor = System.Drawing.Color.White
+        Me.btnComplete.Font = New System.Drawing.Font("Tahoma", 12.0!, System.Drawing.FontStyle.Regular)
+        Me.btnComplete.Location = New System.Drawing.Point(23, 208)
+        Me.btnComplete.Name = "btnComplete"
+        Me.btnComplete.Size = New System.Drawing.Size(188, 56)
+        Me.btnComplete.TabIndex = 1
+        Me.btnComplete.Text = "Update Complete"
+        Me.btnComplete.Visible = False
         '
         'Timer1
         '
@@ -65,7 +65,7 @@ Partial Class frmMain
         Me.BackColor = System.Drawing.Color.Gray
         Me.ClientSize = New System.Drawing.Size(240, 294)
         Me.Controls.Add(Me.lblFile)
-        Me.Controls.Add(Me.btnCompete)
+        Me.Controls.Add(Me.btnComplete)
         Me.Controls.Add(Me.lblProgress)
         Me.Name = "frmMain"
         Me.Text = "Auto installer"
@@ -74,7 +74,7 @@ Partial Class frmMain
 
     End Sub
     Friend WithEvents lblProgress As System.Windows.Forms.Label
-    Friend WithEvents btnCompete As System.Windows.Forms.Button
+    Friend WithEvents btnComplete As System.Windows.Forms.Button
     Friend WithEvents Timer1 As System.Windows.Forms.Timer
     Friend WithEvents lblFile As System.Windows.Forms.Label
 End Class

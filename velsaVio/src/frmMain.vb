@@ -20,7 +20,7 @@ Public Class frmMain
         Dim sFolders() As String
         Dim sFolder As String
         Dim sFile As String
-        Dim sTargetFolder As String
+        Dim sTargetFile As String
         If Not System.IO.Directory.Exists(sSource) Then Exit Sub
         sFolders = System.IO.Directory.GetDirectories(sSource)
         For Each sFolder In sFolders
@@ -34,17 +34,17 @@ Public Class frmMain
             lblFile.Text = System.IO.Path.GetFileName(sFile)
             lblFile.Refresh()
             pelritoUtils.pauseForMilliSecs(100)
-            sTargetFolder = sTarget + "\" + System.IO.Path.GetFileName(sFile)
-            If (System.IO.File.Exists(sTargetFolder)) Then
+            sTargetFile = sTarget + "\" + System.IO.Path.GetFileName(sFile)
+            If (System.IO.File.Exists(sTargetFile)) Then
                 ' A file that cannot be deleted counts as locked, so a reboot marker is written
                 ' and, on a device only, the splash program is started.
-                If (Not pelritoUtils.DeleteFile(sTargetFolder)) Then
+                If (Not pelritoUtils.DeleteFile(sTargetFile)) Then
                     MessageBox.Show("Unable to quick update, a Reboot is required", "Patch", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     pelritoUtils.WriteCompleteFile(pelritoUtils.GetTempFolder + "\PowerDown.mrk", "REBOOT")
-                    Dim strKioskPowerFromKeyboard As String
-                    strKioskPowerFromKeyboard = pelritoUtils.getAppPath + "\pelritoDeviceSplash.exe"
+                    Dim strSplashApp As String
+                    strSplashApp = pelritoUtils.getAppPath + "\pelritoDeviceSplash.exe"
                     If Not pelritoUtils.isPC Then
-                        pelritoUtils.StartNewApp(strKioskPowerFromKeyboard, "", True, False, False)
+                        pelritoUtils.StartNewApp(strSplashApp, "", True, False, False)
                     End If
 
                     Me.Close()
@@ -52,7 +52,7 @@ Public Class frmMain
 
                 End If
             End If
-            pelritoUtils.CopyFile(sFile, sTargetFolder)
+            pelritoUtils.CopyFile(sFile, sTargetFile)
         Next
     End Sub
 
@@ -64,7 +64,7 @@ Public Class frmMain
         CopyFullFolderStructure(sFolder, pelritoUtils.getAppPath)
         lblFile.Visible = False
         lblProgress.Visible = False
-        btnCompete.Visible = True
+        btnComplete.Visible = True
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
@@ -74,7 +74,7 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub btnCompete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCompete.Click
+    Private Sub btnComplete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnComplete.Click
         Dim strApp As String
         strApp = pelritoUtils.getAppPath + "\k-Mobile.exe"
         pelritoUtils.StartNewApp(strApp, "", True, False, False)
