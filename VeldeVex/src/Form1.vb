@@ -18,7 +18,7 @@ Public Class Form1
         info.WorkingDirectory = System.IO.Path.GetDirectoryName(strEXE)
         Try
 
-            Dim proc As Process = Process.Start(info)
+            Process.Start(info)
         Catch
             ' A failed start returns False instead of throwing.
             Return False
@@ -48,10 +48,10 @@ Public Class Form1
         If File.Exists(sFile) = False Then
             Return sRet
         End If
-        Dim odsStream As StreamReader
-        odsStream = New StreamReader(sFile)
-        sRet = odsStream.ReadToEnd
-        odsStream.Close()
+        Dim oReader As StreamReader
+        oReader = New StreamReader(sFile)
+        sRet = oReader.ReadToEnd
+        oReader.Close()
         Return sRet
     End Function
 
@@ -77,10 +77,10 @@ Public Class Form1
     End Function
     Private Function getAppPath() As String
         Dim Obj As Reflection.Module = Reflection.Assembly.GetExecutingAssembly().GetModules()(0)
-        Dim sAppPaths As String
-        sAppPaths = System.IO.Path.GetDirectoryName(Obj.FullyQualifiedName)
-        sAppPaths = sAppPaths.TrimEnd("\"c)
-        Return sAppPaths
+        Dim sAppPath As String
+        sAppPath = System.IO.Path.GetDirectoryName(Obj.FullyQualifiedName)
+        sAppPath = sAppPath.TrimEnd("\"c)
+        Return sAppPath
     End Function
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
