@@ -66,8 +66,8 @@ namespace pelrito
             FileStream cfile;
             BinaryReader binreader;
 
-            UKCoordSys.sData[] osSData = new UKCoordSys.sData[4];
-            for (int i = 0; i < osSData.Length; i++) { osSData[i] = new UKCoordSys.sData(); }
+            sData[] osSData = new sData[4];
+            for (int i = 0; i < osSData.Length; i++) { osSData[i] = new sData(); }
 
             // Read OSTN02 data
             cfile = File.Open(this._sCorrectionFile, FileMode.Open, FileAccess.Read);
@@ -150,8 +150,8 @@ namespace pelrito
         {
             double latr, a, b, c, d, n, p, _e, _n, xm, ym, xd, yd, xf, yf, p1, p2, p3, p4, p5, p6, p7, fi, lngr, xmr = 0, ymr = 0, zc = 0;
 
-            UKCoordSys.sData[] osSData = new UKCoordSys.sData[4];
-            for (int i = 0; i < osSData.Length; i++) { osSData[i] = new UKCoordSys.sData(); }
+            sData[] osSData = new sData[4];
+            for (int i = 0; i < osSData.Length; i++) { osSData[i] = new sData(); }
             
             long iRec, iRec1, iRec2, iRec3, iRec4;
             long ii, jj;
