@@ -37,9 +37,9 @@ Partial Class Form1
         Me.picMini3 = New System.Windows.Forms.PictureBox()
         Me.picMini4 = New System.Windows.Forms.PictureBox()
         Me.picMini5 = New System.Windows.Forms.PictureBox()
-        Me.Button1 = New System.Windows.Forms.Button()
-        Me.Button2 = New System.Windows.Forms.Button()
-        Me.Button3 = New System.Windows.Forms.Button()
+        Me.btnFinish = New System.Windows.Forms.Button()
+        Me.btnAnother = New System.Windows.Forms.Button()
+        Me.btnDiscard = New System.Windows.Forms.Button()
         Me.lblLoading = New System.Windows.Forms.Label()
         Me.chkReview = New System.Windows.Forms.CheckBox()
         Me.cboPlotSize = New System.Windows.Forms.ComboBox()
@@ -175,44 +175,44 @@ Partial Class Form1
         Me.picMini5.TabIndex = 11
         Me.picMini5.TabStop = False
         '
-        'Button1
+        'btnFinish
         '
-        Me.Button1.BackColor = System.Drawing.Color.DarkOrange
-        Me.Button1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button1.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
-        Me.Button1.ForeColor = System.Drawing.Color.White
-        Me.Button1.Location = New System.Drawing.Point(789, 422)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(230, 67)
-        Me.Button1.TabIndex = 2
-        Me.Button1.Text = "Finish sequence"
-        Me.Button1.UseVisualStyleBackColor = False
+        Me.btnFinish.BackColor = System.Drawing.Color.DarkOrange
+        Me.btnFinish.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnFinish.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
+        Me.btnFinish.ForeColor = System.Drawing.Color.White
+        Me.btnFinish.Location = New System.Drawing.Point(789, 422)
+        Me.btnFinish.Name = "btnFinish"
+        Me.btnFinish.Size = New System.Drawing.Size(230, 67)
+        Me.btnFinish.TabIndex = 2
+        Me.btnFinish.Text = "Finish sequence"
+        Me.btnFinish.UseVisualStyleBackColor = False
         '
-        'Button2
+        'btnAnother
         '
-        Me.Button2.BackColor = System.Drawing.Color.DarkOrange
-        Me.Button2.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button2.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
-        Me.Button2.ForeColor = System.Drawing.Color.White
-        Me.Button2.Location = New System.Drawing.Point(789, 256)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(230, 67)
-        Me.Button2.TabIndex = 0
-        Me.Button2.Text = "Add another photo"
-        Me.Button2.UseVisualStyleBackColor = False
+        Me.btnAnother.BackColor = System.Drawing.Color.DarkOrange
+        Me.btnAnother.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnAnother.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
+        Me.btnAnother.ForeColor = System.Drawing.Color.White
+        Me.btnAnother.Location = New System.Drawing.Point(789, 256)
+        Me.btnAnother.Name = "btnAnother"
+        Me.btnAnother.Size = New System.Drawing.Size(230, 67)
+        Me.btnAnother.TabIndex = 0
+        Me.btnAnother.Text = "Add another photo"
+        Me.btnAnother.UseVisualStyleBackColor = False
         '
-        'Button3
+        'btnDiscard
         '
-        Me.Button3.BackColor = System.Drawing.Color.DarkOrange
-        Me.Button3.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.Button3.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
-        Me.Button3.ForeColor = System.Drawing.Color.White
-        Me.Button3.Location = New System.Drawing.Point(789, 340)
-        Me.Button3.Name = "Button3"
-        Me.Button3.Size = New System.Drawing.Size(230, 67)
-        Me.Button3.TabIndex = 1
-        Me.Button3.Text = "Discard"
-        Me.Button3.UseVisualStyleBackColor = False
+        Me.btnDiscard.BackColor = System.Drawing.Color.DarkOrange
+        Me.btnDiscard.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnDiscard.Font = New System.Drawing.Font("Tahoma", 15.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(177, Byte))
+        Me.btnDiscard.ForeColor = System.Drawing.Color.White
+        Me.btnDiscard.Location = New System.Drawing.Point(789, 340)
+        Me.btnDiscard.Name = "btnDiscard"
+        Me.btnDiscard.Size = New System.Drawing.Size(230, 67)
+        Me.btnDiscard.TabIndex = 1
+        Me.btnDiscard.Text = "Discard"
+        Me.btnDiscard.UseVisualStyleBackColor = False
         '
         'lblLoading
         '
@@ -260,9 +260,9 @@ Partial Class Form1
         Me.Controls.Add(Me.cboPlotSize)
         Me.Controls.Add(Me.chkReview)
         Me.Controls.Add(Me.lblLoading)
-        Me.Controls.Add(Me.Button3)
-        Me.Controls.Add(Me.Button2)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnDiscard)
+        Me.Controls.Add(Me.btnAnother)
+        Me.Controls.Add(Me.btnFinish)
         Me.Controls.Add(Me.picMini5)
         Me.Controls.Add(Me.picMini4)
         Me.Controls.Add(Me.picMini3)
@@ -309,9 +309,9 @@ Partial Class Form1
     Friend WithEvents picMini3 As System.Windows.Forms.PictureBox
     Friend WithEvents picMini4 As System.Windows.Forms.PictureBox
     Friend WithEvents picMini5 As System.Windows.Forms.PictureBox
-    Friend WithEvents Button1 As System.Windows.Forms.Button
-    Friend WithEvents Button2 As System.Windows.Forms.Button
-    Friend WithEvents Button3 As System.Windows.Forms.Button
+    Friend WithEvents btnFinish As System.Windows.Forms.Button
+    Friend WithEvents btnAnother As System.Windows.Forms.Button
+    Friend WithEvents btnDiscard As System.Windows.Forms.Button
     Friend WithEvents lblLoading As System.Windows.Forms.Label
     Friend WithEvents chkReview As System.Windows.Forms.CheckBox
     Friend WithEvents cboPlotSize As System.Windows.Forms.ComboBox

@@ -42,13 +42,13 @@ Public Class Form1
         ' to F3.
         e.SuppressKeyPress = True
         If e.KeyCode = Keys.F1 Then
-            Button2_Click(Nothing, Nothing)
+            btnAnother_Click(Nothing, Nothing)
         End If
         If e.KeyCode = Keys.F2 Then
-            Button3_Click(Nothing, Nothing)
+            btnDiscard_Click(Nothing, Nothing)
         End If
         If e.KeyCode = Keys.F3 Then
-            Button1_Click(Nothing, Nothing)
+            btnFinish_Click(Nothing, Nothing)
         End If
 
 
@@ -56,7 +56,6 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         _iPhotoCount = 0
-        Dim bIsPlotBox As Boolean = True
 
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
 
@@ -76,9 +75,7 @@ Public Class Form1
         ' result.
         pelritoUtils.DeleteFile(pelritoUtils.GetTempFolder & "\pelritoPreview.txt")
 
-        If bIsPlotBox = True Then
-            ResetForNextPhoto(_iPhotoCount)
-        End If
+        ResetForNextPhoto(_iPhotoCount)
 
         StartCamera()
 
@@ -326,7 +323,7 @@ Loop1:
 
                 WaitTillPhotoStopsGrowing(sNewJPG)
                 CopyAcceptedFile(sNewJPG)
-                Button1.Focus()
+                btnFinish.Focus()
                 lblLoading.Visible = False
                 Exit Sub
             End If
@@ -342,11 +339,11 @@ Loop1:
     End Sub
 
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub btnAnother_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnAnother.Click
         ResetForNextPhoto(_iPhotoCount)
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnFinish_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnFinish.Click
 
         ' The camera app is closed before the form exits.
         KillCameraApp()
@@ -394,7 +391,7 @@ Loop1:
         _iLoadedPhotoNum = Math.Max(5, _iPhotoCount)
     End Sub
 
-    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+    Private Sub btnDiscard_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDiscard.Click
 
         Dim sCurrent As String
         Dim sNext As String
