@@ -15,7 +15,7 @@ Public Class Form1
     Dim _gBuffer As Graphics
     Dim _iPenWid As Integer = 3
     Dim _bForceQuickClose As Boolean = False
-    Dim _bOKTrelaod As Boolean = True
+    Dim _bOKToReload As Boolean = True
 
 
     Private Sub picSketch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles picSketch.Click
@@ -322,7 +322,7 @@ Public Class Form1
 
         ' The original picture is reloaded only when editing an existing file and Clear was not
         ' answered "Yes" (blank page).
-        If _bAppend And _bOKTrelaod Then
+        If _bAppend And _bOKToReload Then
             Dim bmp As Bitmap = Nothing
             LoadImage(bmp, _sJPG)
 
@@ -438,8 +438,8 @@ Public Class Form1
             ' Cancel leaves the page as it is. Yes blanks it, No reloads the original, and the
             ' choice also holds for later resizes.
             If dlgRes = Windows.Forms.DialogResult.Cancel Then panelOptions.Visible = False : Exit Sub
-            If dlgRes = Windows.Forms.DialogResult.Yes Then _bOKTrelaod = False
-            If dlgRes = Windows.Forms.DialogResult.No Then _bOKTrelaod = True
+            If dlgRes = Windows.Forms.DialogResult.Yes Then _bOKToReload = False
+            If dlgRes = Windows.Forms.DialogResult.No Then _bOKToReload = True
         Else
             ' The template chosen here is drawn by btnAcceptShape onto the fresh buffer made
             ' below.

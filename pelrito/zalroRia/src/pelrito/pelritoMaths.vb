@@ -1078,8 +1078,6 @@ Public Class pelritoMaths
         z = 0.0
         n = 0
 
-        m1 = m1
-        m2 = m2
 
         If s > TINY Then
             n = Math.Floor(p / s)
