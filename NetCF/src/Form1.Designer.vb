@@ -1,7 +1,7 @@
 Partial Class Form1
     Inherits System.Windows.Forms.Form
 
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnSendNow As System.Windows.Forms.Button
 
     'Form overrides dispose to clean up the component list.
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -19,7 +19,7 @@ Partial Class Form1
     Friend WithEvents btnCancel As System.Windows.Forms.Button
     Friend WithEvents TimerStart As System.Windows.Forms.Timer
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnSendNow = New System.Windows.Forms.Button
         Me.txtPhoneNumber = New System.Windows.Forms.TextBox
         Me.txtMessage = New System.Windows.Forms.TextBox
         Me.Label1 = New System.Windows.Forms.Label
@@ -29,15 +29,15 @@ Partial Class Form1
         Me.btnCancel = New System.Windows.Forms.Button
         Me.SuspendLayout()
         '
-        'Button1
+        'btnSendNow
         '
-        Me.Button1.BackColor = System.Drawing.Color.Black
-        Me.Button1.ForeColor = System.Drawing.Color.White
-        Me.Button1.Location = New System.Drawing.Point(19, 172)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(204, 28)
-        Me.Button1.TabIndex = 4
-        Me.Button1.Text = "Send Now"
+        Me.btnSendNow.BackColor = System.Drawing.Color.Black
+        Me.btnSendNow.ForeColor = System.Drawing.Color.White
+        Me.btnSendNow.Location = New System.Drawing.Point(19, 172)
+        Me.btnSendNow.Name = "btnSendNow"
+        Me.btnSendNow.Size = New System.Drawing.Size(204, 28)
+        Me.btnSendNow.TabIndex = 4
+        Me.btnSendNow.Text = "Send Now"
         '
         'txtPhoneNumber
         '
@@ -101,7 +101,7 @@ Partial Class Form1
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.txtMessage)
         Me.Controls.Add(Me.txtPhoneNumber)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnSendNow)
         Me.MinimizeBox = False
         Me.Name = "Form1"
         Me.Text = "K-SMS Alert"

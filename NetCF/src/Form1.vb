@@ -83,7 +83,7 @@ Public Class Form1
 
         If sSMSFileName = "" Then   'timer disabled at start of proc
             ' no more to send
-            Button1.Text = "All done"
+            btnSendNow.Text = "All done"
             TimerExit.Enabled = True
             Return  ' leave immediately
         End If
@@ -91,32 +91,32 @@ Public Class Form1
 
         ReadSMSContents(sSMSFileName)
 
-        Button1.Text = "Sending..."
+        btnSendNow.Text = "Sending..."
         ' start sending and handle result
         Try
             If SMS.SendMessage(txtPhoneNumber.Text, txtMessage.Text) Then ' sends when compact!
-                Button1.Text = "Sent OK"
+                btnSendNow.Text = "Sent OK"
                 ' Only a successful send removes the file. A failed or erroring file stays queued
                 ' and is tried again on the next TimerStart tick, 3000 ms later. A sent file that
                 ' cannot be removed stops the queue, so that it is not sent again.
                 If Not DeleteFile(sSMSFileName) Then
-                    Button1.Text = "Sent, not removed"
+                    btnSendNow.Text = "Sent, not removed"
                     Return
                 End If
 
             Else
-                Button1.Text = "Send Failed: retry?"
+                btnSendNow.Text = "Send Failed: retry?"
 
             End If
 
         Catch
-            Button1.Text = "Error"
+            btnSendNow.Text = "Error"
         End Try
         If TimerExit.Enabled Then Return
         TimerStart.Enabled = True
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnSendNow_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSendNow.Click
         StartSendSeq()
     End Sub
 
