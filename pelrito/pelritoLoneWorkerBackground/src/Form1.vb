@@ -153,15 +153,15 @@ Public Class Form1
         GoToSleep()
     End Sub
     Private Sub QueueMessage(ByVal sMSG As String)
-        Dim sCaption As String = pelritoUtils.GetConfigSetting("LONEWORKERRECIPIENT")
-        If sCaption = "" Then
-            sCaption = "lone.worker@mail.example"
+        Dim sRecipient As String = pelritoUtils.GetConfigSetting("LONEWORKERRECIPIENT")
+        If sRecipient = "" Then
+            sRecipient = "lone.worker@mail.example"
         End If
         ' Ticks count 100 ns. For an 18-digit value, the first 11 digits change once per second.
         Dim sMsgID As String = "P" + DateTime.Now().Ticks.ToString.Substring(0, 11)
         Dim sTitle As String = "K-Mobile Lone Worker Message"
-        Dim BODY As String = pelritoUtils.GetConfigSetting("USERNAME") + " " + sMSG
-        Dim sPacket As String = "&msgId=" + sMsgID + "&sRecipient=" + sCaption + "&sTitle=" + sTitle + "&sBody=" + BODY
+        Dim sBody As String = pelritoUtils.GetConfigSetting("USERNAME") + " " + sMSG
+        Dim sPacket As String = "&msgId=" + sMsgID + "&sRecipient=" + sRecipient + "&sTitle=" + sTitle + "&sBody=" + sBody
         Dim sFullFilename As String = pelritoUtils.GetMyDaldarixFolder() + "\Cache\" + sMsgID + ".msg"
         pelritoUtils.WriteCompleteFile(sFullFilename, sPacket)
     End Sub
