@@ -135,7 +135,8 @@ Public Class SplashTests
             Assert.True(f.timerResetCheck.Enabled)
             Raise(f, "timerResetCheck_Tick")
             Dim messages = Path.Combine(Temp, "NewMessages.txt")
-            Assert.True(WaitFor(Function() File.Exists(messages)))
+            ' The answer is written from the tracker's worker thread: wait for the whole line.
+            Assert.True(WaitFor(Function() File.Exists(messages) AndAlso File.ReadAllText(messages).EndsWith(vbLf)))
             Assert.Equal("Meet at the depot" & vbLf, File.ReadAllText(messages))
             For i = 1 To 9
                 Raise(f, "timerResetCheck_Tick")
